@@ -1,0 +1,311 @@
+Imports System.Windows
+Imports System.Windows.Controls
+Imports System.Windows.Shapes
+Imports System.IO
+Imports System.Windows.Markup
+Partial Public Class MainWindow
+    Inherits System.Windows.Window
+
+    Private DragInProgress As Boolean
+    Private DragLabel As Label
+    Private OriginalLabelMousePos As Windows.Point
+    Public LoadedSettings As New List(Of String)
+    Dim MoveFlag As Boolean
+    Private OutputFormat As New OutputOptions
+    Dim FailedImages As Integer
+    Dim SuccessiveFailed As Integer
+    Dim SaveError As String
+    ''' <summary>
+    ''' The trailing backslash lets file names be appended directly.
+    ''' </summary>
+    Dim SettingsDir As String = Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) & "\uMark\Settings\"
+
+    Friend WithEvents RootGrid As Grid
+    Friend WithEvents Menu1 As Menu
+    Friend WithEvents MenuItem1 As MenuItem
+    Friend WithEvents MenuItem3 As MenuItem
+    Friend WithEvents MenuItem9 As MenuItem
+    Friend WithEvents mnuStartWatermarking As MenuItem
+    Friend WithEvents MenuItem2 As MenuItem
+    Friend WithEvents MenuItem5 As MenuItem
+    Friend WithEvents mniAddTextWaterMark2 As MenuItem
+    Friend WithEvents mniAddImageWaterMark2 As MenuItem
+    Friend WithEvents mniAddSaveWateMarks As MenuItem
+    Friend WithEvents MenuItem6 As MenuItem
+    Friend WithEvents MenuItem4 As MenuItem
+    Friend WithEvents MenuItem8 As MenuItem
+    Friend WithEvents MenuItem7 As MenuItem
+    Friend WithEvents mniOptions As MenuItem
+    Friend WithEvents mniExplorerContext As MenuItem
+    Friend WithEvents mnuImportSettings As MenuItem
+    Friend WithEvents mniLanguage As MenuItem
+    Friend WithEvents mniHelp As MenuItem
+    Friend WithEvents MenuItem13 As MenuItem
+    Friend WithEvents MenuItem12 As MenuItem
+    Friend WithEvents MenuItem11 As MenuItem
+    Friend WithEvents mnuTips As MenuItem
+    Friend WithEvents mniRegister As MenuItem
+    Friend WithEvents mnuCheckLatestVersion As MenuItem
+    Friend WithEvents MenuItem10 As MenuItem
+    Friend WithEvents MenuItemFB As MenuItem
+    Friend WithEvents Image3 As Image
+    Friend WithEvents MenuItemWT As MenuItem
+    Friend WithEvents Grid1 As Grid
+    Friend WithEvents Button1 As Button
+    Friend WithEvents lblAddImages As Label
+    Friend WithEvents btnAddFolder As Button
+    Friend WithEvents lblAddFolder As Label
+    Friend WithEvents btnDeleteWaterMark As Button
+    Friend WithEvents Image2 As Image
+    Friend WithEvents mnuRemoveImage As ContextMenu
+    Friend WithEvents mniRemoveSelectedImage As MenuItem
+    Friend WithEvents mniRemoveAllImages As MenuItem
+    Friend WithEvents mniAddTextWatermark As MenuItem
+    Friend WithEvents mniAddImageWatermark As MenuItem
+    Friend WithEvents mniAddSavedWatermark As MenuItem
+    Friend WithEvents lblAddWatermark As Label
+    Friend WithEvents btnMoveUp As Button
+    Friend WithEvents Image1 As Image
+    Friend WithEvents btnMoveDown As Button
+    Friend WithEvents btnDelete As Button
+    Friend WithEvents mnuRemoveWatermark As ContextMenu
+    Friend WithEvents mniRemoveSelectedWaterMark As MenuItem
+    Friend WithEvents mniRemoveAllWatermarks As MenuItem
+    Friend WithEvents btnSaveWatermark As Button
+    Friend WithEvents Button3 As Button
+    Friend WithEvents lblStart As Label
+    Friend WithEvents lblActualSize As Label
+    Friend WithEvents lblFitScreen As Label
+    Friend WithEvents lblZoomIn As Label
+    Friend WithEvents lblZoomOut As Label
+    Friend WithEvents lblFullScreen As Label
+    Friend WithEvents Image4 As Image
+    Friend WithEvents Image6 As Image
+    Friend WithEvents Image7 As Image
+    Friend WithEvents Image5 As Image
+    Friend WithEvents lblVersionStatus As Label
+    Friend WithEvents mniActualSize As MenuItem
+    Friend WithEvents mniFitScreen As MenuItem
+    Friend WithEvents mniZoomIn As MenuItem
+    Friend WithEvents mniZoomout As MenuItem
+    Friend WithEvents mniFullScreen As MenuItem
+
+    Public Sub New()
+        InitializeComponent()
+    End Sub
+
+    Private Sub MainWindow_Closed(sender As Object, e As System.EventArgs) Handles Me.Closed
+        Dim TempPath As String = Environment.GetEnvironmentVariable("temp") & "\uMark\"
+        If Directory.Exists(TempPath) Then
+            For Each IU As FileInfo In New DirectoryInfo(TempPath).GetFiles
+                IU.Delete()
+            Next
+        End If
+        Application.Current.Shutdown()
+
+    End Sub
+
+    Private Sub Window_Loaded(ByVal sender As System.Object, ByVal e As System.Windows.RoutedEventArgs) Handles Me.Loaded
+
+        ' With no images loaded there is nothing to preview, so the zoom and full-screen buttons
+        ' start disabled and fit-to-screen mode is on. The settings window goes 620 pixels left of
+        ' the primary screen's right edge and 30 pixels from the top, e.g. x = 1300 on a 1920-wide
+        ' screen.
+        If lstImages.Items.Count = 0 Then
+            General.SettingsWindowLeft = SystemParameters.PrimaryScreenWidth - 620
+            General.SettingsWindowTop = 30
+            WatermarkSettingsWindow.Instance.Left = General.SettingsWindowLeft
+            WatermarkSettingsWindow.Instance.Top = General.SettingsWindowTop
+            btnFitScreen.IsEnabled = False
+            btnFullSize.IsEnabled = False
+            btnZoomIn.IsEnabled = False
+            btnZoomOut.IsEnabled = False
+            btnFullScreen.IsEnabled = False
+            ' The preview opens in fit-to-screen mode.
+            FitScreenMode = True
+            EnableDisableWaterMarkControls()
+        End If
+        EnableDisableWaterMarkControls()
+        General.InitializeExifTags()
+
+        ' Only the string "1" checks the menu item; a missing value or any other value leaves it
+        ' unchecked.
+        Dim AddToExplorer As String = GetRegValue(Microsoft.Win32.Registry.CurrentUser, "Software\Landaren\uMark Pro3", "Add")
+        If AddToExplorer = "1" Then
+            Me.mniExplorerContext.IsChecked = True
+        Else
+            Me.mniExplorerContext.IsChecked = False
+        End If
+        ' A Mode other than "Pro" or "Free" neither hides Register nor adds the trial label. In
+        ' Free mode, the label is added to CanvasPreview under the name TrialWatermark.
+        If Main.Mode = "Pro" Then
+            mniRegister.Visibility = Windows.Visibility.Collapsed
+        ElseIf Main.Mode = "Free" Then
+            Dim LB As New Label
+            LB.Name = "TrialWatermark"
+            CanvasPreview.Children.Add(LB)
+        End If
+
+
+        ' This processes pending UI messages so the window can draw before the modal first-run
+        ' prompts block it.
+        General.DoEvents()
+        If Main.FirstRun Then
+            If MsgBox(General.Phrases("172"), MsgBoxStyle.Question + vbYesNo) = vbYes Then
+                Main.AddToExplorer()
+            End If
+            ' This reads InstallPath from the "uMark Pro" key, not "uMark Pro3". The import is
+            ' offered only when a Settings folder exists under that path.
+            Dim InstallDir As String = GetRegValue(Microsoft.Win32.Registry.CurrentUser, "Software\Landaren\uMark Pro", "InstallPath")
+            InstallDir = InstallDir & "\Settings"
+            If Not String.IsNullOrEmpty(InstallDir) Then
+                If Directory.Exists(InstallDir) Then
+                    If MsgBox(General.Phrases("171"), MsgBoxStyle.Question + vbYesNo) = vbYes Then
+                        Main.ImportOldSettings()
+                    End If
+
+                End If
+            End If
+        End If
+        If Main.Mode = "Free" Then
+            lblVersionStatus.Content = General.Phrases("205")
+        Else
+            lblVersionStatus.Content = General.Phrases("206")
+        End If
+
+        ' The tips dialog is modal and appears only when the stored value is exactly "1".
+        Dim TipsDialog As String = GetRegValue(Microsoft.Win32.Registry.CurrentUser, "Software\Landaren\uMark Pro3", "Tips")
+        If TipsDialog = "1" Then
+            Dim tips As New Tips
+            tips.ShowDialog()
+        End If
+
+    End Sub
+
+    ''' <summary>
+    ''' This method changes nothing when the language is "en", so the text set in the designer
+    ''' stays. For any other language, each header and label is replaced by the phrase with the
+    ''' given key.
+    ''' </summary>
+    Private Sub SetLanguage()
+        If General.Lang <> "en" Then
+
+            Me.MenuItem1.Header = General.Phrases("20")
+            Me.MenuItem5.Header = General.Phrases("46")
+            Me.mniOptions.Header = General.Phrases("49")
+            Me.mniHelp.Header = General.Phrases("23")
+            Me.MenuItem3.Header = General.Phrases("7")
+            Me.MenuItem9.Header = General.Phrases("5")
+            Me.mnuStartWatermarking.Header = General.Phrases("40")
+            Me.MenuItem2.Header = General.Phrases("19")
+            Me.mniAddTextWaterMark2.Header = General.Phrases("9")
+            Me.mniAddImageWaterMark2.Header = General.Phrases("6")
+            Me.mniAddSaveWateMarks.Header = General.Phrases("8")
+            Me.MenuItem6.Header = General.Phrases("35")
+            Me.MenuItem4.Header = General.Phrases("27")
+            Me.MenuItem8.Header = General.Phrases("26")
+            Me.MenuItem7.Header = General.Phrases("36")
+            Me.mnuImportSettings.Header = General.Phrases("25")
+            Me.mniExplorerContext.Header = General.Phrases("39")
+            Me.mniLanguage.Header = General.Phrases("50")
+            Me.MenuItem13.Header = General.Phrases("24")
+            Me.MenuItem12.Header = General.Phrases("43")
+            Me.MenuItem11.Header = General.Phrases("13")
+            Me.mnuTips.Header = General.Phrases("38")
+            Me.mniRegister.Header = General.Phrases("31")
+            Me.mnuCheckLatestVersion.Header = General.Phrases("12")
+            Me.MenuItem10.Header = General.Phrases("3")
+            Me.MenuItemFB.Header = General.Phrases("42")
+            Me.MenuItemWT.Header = General.Phrases("44")
+            Me.mniAutoRotateImages.Header = General.Phrases("227")
+
+            Me.lblActualSize.Content = General.Phrases("4")
+            Me.lblFitScreen.Content = General.Phrases("21")
+            Me.lblZoomIn.Content = General.Phrases("47")
+            Me.lblZoomOut.Content = General.Phrases("48")
+            Me.lblFullScreen.Content = General.Phrases("22")
+            Me.Image4.ToolTip = General.Phrases("42")
+            Me.Image5.ToolTip = General.Phrases("45")
+
+
+            ' Indexes 3, 6 and 9 are skipped here and in ImageContextMenu, so each index must
+            ' match the item order in the XAML resource. If a listed index holds anything other
+            ' than a MenuItem, CType throws InvalidCastException.
+            With CType(Me.Resources("WaterMarkContextMenu"), ContextMenu)
+                CType(.Items(0), System.Windows.Controls.MenuItem).Header() = General.Phrases("9")
+                CType(.Items(1), System.Windows.Controls.MenuItem).Header() = General.Phrases("6")
+                CType(.Items(2), System.Windows.Controls.MenuItem).Header() = General.Phrases("8")
+                CType(.Items(4), System.Windows.Controls.MenuItem).Header() = General.Phrases("35")
+                CType(.Items(5), System.Windows.Controls.MenuItem).Header() = General.Phrases("33")
+                CType(.Items(7), System.Windows.Controls.MenuItem).Header() = General.Phrases("27")
+                CType(.Items(8), System.Windows.Controls.MenuItem).Header() = General.Phrases("26")
+                CType(.Items(10), System.Windows.Controls.MenuItem).Header() = General.Phrases("36")
+            End With
+            With CType(Me.Resources("ImageContextMenu"), ContextMenu)
+                CType(.Items(0), System.Windows.Controls.MenuItem).Header() = General.Phrases("7")
+                CType(.Items(1), System.Windows.Controls.MenuItem).Header() = General.Phrases("5")
+                CType(.Items(2), System.Windows.Controls.MenuItem).Header() = General.Phrases("34")
+                CType(.Items(3), System.Windows.Controls.MenuItem).Header() = General.Phrases("32")
+            End With
+            Me.mniActualSize.Header() = General.Phrases("4")
+            Me.mniFitScreen.Header() = General.Phrases("21")
+            Me.mniZoomIn.Header() = General.Phrases("47")
+            Me.mniZoomout.Header() = General.Phrases("48")
+            Me.mniFullScreen.Header() = General.Phrases("22")
+            Me.lblAddImages.Content = General.Phrases("7")
+            Me.lblAddFolder.Content = General.Phrases("5")
+            Me.mniRemoveSelectedImage.Header() = General.Phrases("34")
+            Me.mniRemoveAllImages.Header() = General.Phrases("32")
+            Me.lblAddWatermark.Content = General.Phrases("10")
+            Me.mniAddTextWatermark.Header() = General.Phrases("9")
+            Me.mniAddImageWatermark.Header() = General.Phrases("6")
+            Me.mniAddSavedWatermark.Header() = General.Phrases("8")
+            Me.btnMoveUp.ToolTip() = General.Phrases("27")
+            Me.btnMoveDown.ToolTip() = General.Phrases("26")
+            Me.btnSaveWatermark.ToolTip() = General.Phrases("36")
+            Me.mniRemoveSelectedWaterMark.Header() = General.Phrases("35")
+            Me.mniRemoveAllWatermarks.Header() = General.Phrases("33")
+            Me.lblStart.Content = General.Phrases("40")
+        End If
+
+    End Sub
+
+    ''' <summary>
+    ''' This adds images from a multi-select file dialog. The dialog starts in the last folder used,
+    ''' if one is stored in the registry.
+    ''' </summary>
+    Private Sub Button1_Click(sender As System.Object, e As System.Windows.RoutedEventArgs) Handles Button1.Click
+        Main.ImageAmountMsg = False
+        Dim openFileDialog As New Microsoft.Win32.OpenFileDialog
+        ' The first filter entry combines every supported extension, so it is the default and
+        ' shows all image types at once.
+        openFileDialog.Filter = "Images|*.jpg; *.jpeg; *.bmp; *.png; *.gif; *.tif; *.tiff"
+        openFileDialog.Filter += "|BMP Images|*.bmp"
+        openFileDialog.Filter += "|GIF Images|*.gif"
+        openFileDialog.Filter += "|JPG Images|*.jpg; *.jpeg"
+        openFileDialog.Filter += "|PNG Images|*.png"
+        openFileDialog.Filter += "|TIFF Images|*.tif; *.tiff"
+        openFileDialog.Multiselect = True
+
+        Dim LastUsedFolder As String = GetRegValue(Microsoft.Win32.Registry.CurrentUser, "Software\Landaren\uMark Pro3", "LastImagesPath")
+        If Not String.IsNullOrEmpty(LastUsedFolder) Then
+            openFileDialog.InitialDirectory = LastUsedFolder
+        End If
+        Dim LastImage As String = ""
+        If openFileDialog.ShowDialog() = True Then
+            For Each image As String In openFileDialog.FileNames
+                AddImageToList(image)
+                LastImage = image
+            Next
+            ' ShowDialog returned True, so at least one file was picked and LastImage is not
+            ' empty. The folder of the last file is stored for next time.
+            Main.SetRegValue(Microsoft.Win32.Registry.CurrentUser, "Software\Landaren\uMark Pro3", "LastImagesPath", Path.GetDirectoryName(LastImage))
+            ' The first image is selected only when nothing is selected yet, so an existing
+            ' selection is kept when more images are added.
+            If lstImages.HasItems = True And lstImages.SelectedIndex = -1 Then
+                lstImages.SelectedIndex = 0
+            End If
+        End If
+    End Sub
+
+End Class
