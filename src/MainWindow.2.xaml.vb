@@ -649,3 +649,6 @@ Partial Public Class MainWindow
     End Sub
 
 End Class
+
+Public Delegate Function GetListBoxItem(ByVal i As Integer) As Boolean
+Public Delegate Sub EnableDisableControls()

@@ -159,6 +159,7 @@ Partial Public Class MainWindow
             lvWatermarks.Items.Remove(removed(i))
         Next
         'Read xml setting
+        If Not LoadedSettings.Contains(Setting) Then LoadedSettings.Add(Setting)
         Dim Doc As New XmlDocument
         ' With no resolver, DTDs and external entities in the file are not fetched while loading.
         Doc.XmlResolver = Nothing
@@ -241,19 +242,6 @@ Partial Public Class MainWindow
             AddWaterMarkItem(watermark)
         Next
     End Sub
-    ''' <summary>
-    ''' CreateSubKey opens the key, creating it if it does not exist. Any exception returns "", but
-    ''' a missing value returns Nothing rather than "".
-    ''' </summary>
-    Public Function GetRegValue(HKey As Microsoft.Win32.RegistryKey, SubKey As String, ValueName As String) As String
-        Dim sk As Microsoft.Win32.RegistryKey
-        Try
-            sk = HKey.CreateSubKey(SubKey)
-            Return sk.GetValue(ValueName)
-        Catch ex As Exception
-            Return ""
-        End Try
-    End Function
     Private Sub EnableDisableWaterMarkControls()
         ' Watermark editing is disabled while no image is loaded.
         If lstImages.Items.Count < 1 Then
@@ -292,6 +280,7 @@ Partial Public Class MainWindow
                 imgPreview.Source = Nothing
                 imgPreview.Tag = Nothing
                 Me.CanvasPreview.Visibility = Windows.Visibility.Hidden
+                statusbarDetails.Content = General.Phrases("211")
                 DisableViewControls()
             ElseIf selected = 0 Then
                 Me.lstImages.SelectedIndex = selected
@@ -299,59 +288,16 @@ Partial Public Class MainWindow
             ' The watermark controls depend on the image count, so they are re-evaluated after
             ' every removal.
             EnableDisableWaterMarkControls()
+            If mnuMakeImageInvisibleOnListsChanged.IsChecked Then CanvasPreview.Visibility = Windows.Visibility.Hidden
         End If
     End Sub
-    ''' <summary>
-    ''' This builds the four padding elements as an XML fragment. Left and top positions keep the
-    ''' offsets as given. Right-aligned positions move padleft into PaddingRight with its sign
-    ''' flipped, and BottomRight flips padTop as well. Example: TopRight with padleft "15" and
-    ''' padTop "10" gives PaddingTop 10 and PaddingRight -15. A value that is not numeric makes CInt
-    ''' throw on the branches that negate it. A position outside these cases returns "".
-    ''' </summary>
-    Private Function GetPadding(ByVal Position As WatermarkPosition, ByVal padleft As String, ByVal padTop As String) As String
-        Dim padding As String = ""
-        Select Case Position
-            Case WatermarkPosition.TopLeft, WatermarkPosition.TopCenter, WatermarkPosition.MiddleLeft, WatermarkPosition.MiddleCenter
-                padding = "<PaddingTop>" & padTop & "</PaddingTop>" & vbNewLine & "<PaddingBottom>0</PaddingBottom>" & vbNewLine & "<PaddingLeft>" & padleft & "</PaddingLeft>" & vbNewLine & "<PaddingRight>0</PaddingRight>"
-            Case WatermarkPosition.TopRight, WatermarkPosition.MiddleRight
-                padding = "<PaddingTop>" & padTop & "</PaddingTop>" & vbNewLine & "<PaddingBottom>0</PaddingBottom>" & vbNewLine & "<PaddingLeft>0</PaddingLeft>" & vbNewLine & "<PaddingRight>" & (-1 * CInt(padleft)) & "</PaddingRight>"
-            Case WatermarkPosition.BottomLeft, WatermarkPosition.BottomCenter
-                padding = "<PaddingTop>0</PaddingTop>" & vbNewLine & "<PaddingBottom>" & padTop & "</PaddingBottom>" & vbNewLine & "<PaddingLeft>" & padleft & "</PaddingLeft>" & vbNewLine & "<PaddingRight>0</PaddingRight>"
-            Case WatermarkPosition.BottomRight
-                padding = "<PaddingTop>0</PaddingTop>" & vbNewLine & "<PaddingBottom>" & (-1 * CInt(padTop)) & "</PaddingBottom>" & vbNewLine & "<PaddingLeft>0</PaddingLeft>" & vbNewLine & "<PaddingRight>" & (-1 * CInt(padleft)) & "</PaddingRight>"
-        End Select
-        Return padding
-    End Function
-    ''' <summary>
-    ''' Center positions double the offset on their centered axis. Example: MiddleCenter with
-    ''' padleft "15" and PadTop "10" gives PaddingTop -20 and PaddingLeft -30. Top and middle rows
-    ''' negate PadTop, while the bottom row passes it through unchanged into PaddingBottom. Padding
-    ''' on the other side of each axis is written as 0.
-    ''' </summary>
-    Private Function GetWaterMarkPadding(ByVal Position As WatermarkPosition, ByVal padleft As String, ByVal PadTop As String) As String
-        Dim padding As String = ""
-        Select Case Position
-            Case WatermarkPosition.TopLeft
-                padding = "<PaddingTop>" & (-1 * CInt(PadTop)) & "</PaddingTop>" & vbNewLine & "<PaddingBottom>0</PaddingBottom>" & vbNewLine & "<PaddingLeft>" & (-1 * CInt(padleft)) & "</PaddingLeft>" & vbNewLine & "<PaddingRight>0</PaddingRight>"
-            Case WatermarkPosition.TopCenter
-                padding = "<PaddingTop>" & (-1 * CInt(PadTop)) & "</PaddingTop>" & vbNewLine & "<PaddingBottom>0</PaddingBottom>" & vbNewLine & "<PaddingLeft>" & (-2 * CInt(padleft)) & "</PaddingLeft>" & vbNewLine & "<PaddingRight>0</PaddingRight>"
-            Case WatermarkPosition.TopRight
-                padding = "<PaddingTop>" & (-1 * CInt(PadTop)) & "</PaddingTop>" & vbNewLine & "<PaddingBottom>0</PaddingBottom>" & vbNewLine & "<PaddingLeft>0</PaddingLeft>" & vbNewLine & "<PaddingRight>" & (-1 * CInt(padleft)) & "</PaddingRight>"
-            Case WatermarkPosition.MiddleLeft
-                padding = "<PaddingTop>" & (-2 * CInt(PadTop)) & "</PaddingTop>" & vbNewLine & "<PaddingBottom>0</PaddingBottom>" & vbNewLine & "<PaddingLeft>" & (-1 * CInt(padleft)) & "</PaddingLeft>" & vbNewLine & "<PaddingRight>0</PaddingRight>"
-            Case WatermarkPosition.MiddleCenter
-                padding = "<PaddingTop>" & (-2 * CInt(PadTop)) & "</PaddingTop>" & vbNewLine & "<PaddingBottom>0</PaddingBottom>" & vbNewLine & "<PaddingLeft>" & (-2 * CInt(padleft)) & "</PaddingLeft>" & vbNewLine & "<PaddingRight>0</PaddingRight>"
-            Case WatermarkPosition.MiddleRight
-                padding = "<PaddingTop>" & (-2 * CInt(PadTop)) & "</PaddingTop>" & vbNewLine & "<PaddingBottom>0</PaddingBottom>" & vbNewLine & "<PaddingLeft>0</PaddingLeft>" & vbNewLine & "<PaddingRight>" & padleft & "</PaddingRight>"
-            Case WatermarkPosition.BottomLeft
-                padding = "<PaddingTop>0</PaddingTop>" & vbNewLine & "<PaddingBottom>" & PadTop & "</PaddingBottom>" & vbNewLine & "<PaddingLeft>" & (-1 * CInt(padleft)) & "</PaddingLeft>" & vbNewLine & "<PaddingRight>0</PaddingRight>"
-            Case WatermarkPosition.BottomCenter
-                padding = "<PaddingTop>0</PaddingTop>" & vbNewLine & "<PaddingBottom>" & PadTop & "</PaddingBottom>" & vbNewLine & "<PaddingLeft>" & (-1 * CInt(padleft)) & "</PaddingLeft>" & vbNewLine & "<PaddingRight>0</PaddingRight>"
-            Case WatermarkPosition.BottomRight
-                padding = "<PaddingTop>0</PaddingTop>" & vbNewLine & "<PaddingBottom>" & PadTop & "</PaddingBottom>" & vbNewLine & "<PaddingLeft>0</PaddingLeft>" & vbNewLine & "<PaddingRight>" & padleft & "</PaddingRight>"
-        End Select
-        Return padding
-    End Function
+    Private Sub mniEditWatermarkSettings_Click(sender As Object, e As RoutedEventArgs) Handles mniEditWatermarkSettings.Click, btnEditWatermark.Click
+        EditWatermark()
+    End Sub
+    Private Sub mnuCopyToClipboard_Click(sender As Object, e As RoutedEventArgs) Handles mnuCopyToClipboard.Click, btnCopyClipboard.Click
+        ' The preview is taken as the full-screen view takes it.
+        Clipboard.SetImage(getImageFromControl(CanvasPreview, ".bmp", 90, "", CInt(CanvasPreview.ActualWidth), CInt(CanvasPreview.ActualHeight)).Frames(0))
+    End Sub
     Private Sub btnFullScreen_Click(sender As System.Object, e As System.Windows.RoutedEventArgs) Handles btnFullScreen.Click, mniFullScreen.Click
         Dim fullscreenwindow As New FullScreen
         Try

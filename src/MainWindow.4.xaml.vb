@@ -3,7 +3,6 @@ Imports System.Drawing.Imaging
 Imports System.IO
 Imports System.Windows
 Imports System.Windows.Controls
-Imports System.Windows.Input
 Imports System.Windows.Threading
 Imports System.Windows.Media
 Imports System.Windows.Media.Animation
@@ -160,6 +159,8 @@ Partial Public Class MainWindow
         lvWatermarks.IsEnabled = True
         lstImages.ContextMenu.IsEnabled = True
         lvWatermarks.ContextMenu.IsEnabled = True
+        ' Runs once a batch has finished.
+        If mnuDeleteWatermarkAfterAdding.IsChecked Then RemoveAllWateMarks()
     End Sub
 
     Private Sub ScrollViewer1_PreviewMouseMove(sender As System.Object, e As System.Windows.Input.MouseEventArgs) Handles ScrollViewer1.PreviewMouseMove
@@ -188,6 +189,7 @@ Partial Public Class MainWindow
         ' is not Nothing.
         imgPreview.Tag = Nothing
         CanvasPreview.Visibility = Windows.Visibility.Hidden
+        statusbarDetails.Content = General.Phrases("211")
         EnableDisableWaterMarkControls()
         DisableViewControls()
     End Sub
@@ -224,6 +226,21 @@ Partial Public Class MainWindow
             MsgBox(uMark3.General.Phrases("11"), MsgBoxStyle.Exclamation)
         End Try
     End Sub
+    Private Sub CheckUpdates_GetLatestVersionCompleted(sender As Object, e As GetLatestVersionCompletedEventArgs)
+        ' The check at start speaks only of a newer version. A failed call or an unreadable
+        ' version throws here and stays silent.
+        Try
+            If GetVersionValue(e.Result) > GetVersionValue("3.11") Then
+                If MsgBox(uMark3.General.Phrases("1"), MsgBoxStyle.YesNo + MsgBoxStyle.Question) = MsgBoxResult.Yes Then
+                    Process.Start("http://www.vendor.example/Downloads.aspx")
+                End If
+            End If
+        Catch ex As Exception
+        End Try
+    End Sub
+    Private Sub mnuCheckForNewVersionOnStartup_Click(sender As Object, e As RoutedEventArgs)
+        Main.SetRegValue(Registry.CurrentUser, "Software\Landaren\uMark Pro3", "CheckUpdates", If(mnuCheckForNewVersionOnStartup.IsChecked, "1", "0"))
+    End Sub
     Private Function GetVersionValue(ByVal Str As String) As Integer
         ' Major times 100 plus minor. For example, "3.11" gives 311 and "4" gives 400. A third
         ' part such as "3.11.2" is ignored. A non-numeric part throws, which the caller's Catch
@@ -255,6 +272,10 @@ Partial Public Class MainWindow
         Process.Start("https://community.example/watermarkapp/posts")
     End Sub
 
+    Private Sub mniHomepage_Click(sender As System.Object, e As System.Windows.RoutedEventArgs) Handles mniHomepage.Click
+        Process.Start("http://www.vendor.example/Products/uMark/")
+    End Sub
+
     Private Sub MenuItemWT_Click(sender As System.Object, e As System.Windows.RoutedEventArgs) Handles MenuItemWT.Click
         Process.Start("http://www.vendor.example/Products/uMark/Blog/")
     End Sub
@@ -278,6 +299,34 @@ Partial Public Class MainWindow
         Else
             mniAutoRotateImages.IsChecked = False
         End If
+        ' Checking the stored theme's button applies it through rbTheme_Checked.
+        Select Case GetRegValue(Registry.CurrentUser, "Software\Landaren\uMark Pro3", "Theme")
+            Case "Blue"
+                rbBlueTheme.IsChecked = True
+            Case "Black"
+                rbBlackTheme.IsChecked = True
+        End Select
+    End Sub
+    Private Sub rbTheme_Checked(sender As Object, e As RoutedEventArgs) Handles rbSilverTheme.Checked, rbBlueTheme.Checked, rbBlackTheme.Checked
+        ' The window and its main grid take DefaultBackgroundBrush as a DynamicResource, so
+        ' replacing the resource recolours both. Each theme button's Tag holds its theme name.
+        Dim Theme As String = CStr(CType(sender, RadioButton).Tag)
+        Select Case Theme
+            Case "Blue"
+                Me.Resources("DefaultBackgroundBrush") = New SolidColorBrush(Color.FromRgb(&HC8, &HDA, &HF0))
+            Case "Black"
+                Me.Resources("DefaultBackgroundBrush") = New SolidColorBrush(Color.FromRgb(&H70, &H70, &H70))
+            Case Else
+                Me.Resources("DefaultBackgroundBrush") = New SolidColorBrush(Color.FromRgb(&HE8, &HE8, &HE8))
+        End Select
+        If IsLoaded Then Main.SetRegValue(Registry.CurrentUser, "Software\Landaren\uMark Pro3", "Theme", Theme)
+    End Sub
+    Private Sub mniTheme_Click(sender As Object, e As RoutedEventArgs) Handles mniSilverTheme.Click, mniBlueTheme.Click, mniBlackTheme.Click
+        CType(CType(sender, MenuItem).Icon, RadioButton).IsChecked = True
+    End Sub
+    Private Sub mnuWatermarkOnlyAddRemovableControls_Click(sender As Object, e As RoutedEventArgs) Handles mnuWatermarkOnlyAddRemovableControls.Click
+        ' The watermarks are redrawn with or without macro expansion.
+        If imgPreview.Tag IsNot Nothing Then RefreshWatermarks()
     End Sub
     Private Sub mniLanguage_Click(sender As System.Object, e As System.Windows.RoutedEventArgs) Handles mniLanguage.Click
         ' Free mode shows the limitation notice instead of the language dialog.

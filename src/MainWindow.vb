@@ -16,20 +16,6 @@ Partial Public Class MainWindow
     Private FitScreenMode As Boolean
     Private WaterMarkInProgress As Boolean
 
-    Friend WithEvents mniAutoRotateImages As MenuItem
-    Friend WithEvents lstImages As ListBox
-    Friend WithEvents lvWatermarks As ListView
-    Friend WithEvents btnAddWatermark As Button
-    Friend WithEvents mnuAddWatermark As ContextMenu
-    Friend WithEvents btnFullSize As Button
-    Friend WithEvents btnFitScreen As Button
-    Friend WithEvents btnZoomIn As Button
-    Friend WithEvents btnZoomOut As Button
-    Friend WithEvents btnFullScreen As Button
-    Friend WithEvents ScrollViewer1 As ScrollViewer
-    Friend WithEvents Viewbox1 As Viewbox
-    Friend WithEvents CanvasPreview As Grid
-    Friend WithEvents imgPreview As Image
 
     Private Sub AddImageToList(ImgPath As String)
         Dim ImageExists As Boolean = False
@@ -90,6 +76,7 @@ Partial Public Class MainWindow
                 'Add item to the list
                 AddHandler objLBI.MouseDoubleClick, AddressOf ListBoxItem1_MouseDoubleClick
                 lstImages.Items.Add(objLBI)
+                If mnuMakeImageInvisibleOnListsChanged.IsChecked Then CanvasPreview.Visibility = Visibility.Hidden
             End If
 
             EnableDisableWaterMarkControls()
@@ -114,6 +101,8 @@ Partial Public Class MainWindow
         Dim imgPath As String = CType(selImg.Children.Item(1), Label).Content
 
         General.PreviewImage = imgPath
+        statusbarDetails.Content = imgPath
+        CanvasPreview.Visibility = Visibility.Visible
 
         bi = New BitmapImage()
         bi.BeginInit()
@@ -342,7 +331,12 @@ Partial Public Class MainWindow
         If w.Type = WatermarkType.Text Then
             watermarkText = New TextBlock()
 
-            watermarkText.Text = ParseMacros(w.Text, imgPreview.Tag.ToString)
+            ' As simple text, the watermark shows its text as typed, without macro expansion.
+            If mnuWatermarkOnlyAddRemovableControls.IsChecked Then
+                watermarkText.Text = w.Text
+            Else
+                watermarkText.Text = ParseMacros(w.Text, imgPreview.Tag.ToString)
+            End If
             watermarkText.FontFamily = New FontFamily(w.FontFamily)
             watermarkText.Foreground = New SolidColorBrush(w.TextColor)
             watermarkText.FontSize = WMarkFontSize
@@ -699,6 +693,15 @@ Partial Public Class MainWindow
         ' gives Uniform stretch a finite size to fit.
         ScrollViewer1.HorizontalScrollBarVisibility = ScrollBarVisibility.Disabled
         ScrollViewer1.VerticalScrollBarVisibility = ScrollBarVisibility.Disabled
+    End Sub
+
+    Private Sub MainWindow_StateChanged(sender As Object, e As EventArgs)
+        ' After maximise or restore the preview is refitted in the current view mode.
+        If FitScreenMode Then
+            FitScreen()
+        Else
+            FullSize()
+        End If
     End Sub
 
     Private Sub btnFitScreen_Click(sender As Object, e As System.Windows.RoutedEventArgs) Handles btnFitScreen.Click, mniFitScreen.Click

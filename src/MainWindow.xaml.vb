@@ -15,80 +15,7 @@ Partial Public Class MainWindow
     Dim FailedImages As Integer
     Dim SuccessiveFailed As Integer
     Dim SaveError As String
-    ''' <summary>
-    ''' The trailing backslash lets file names be appended directly.
-    ''' </summary>
-    Dim SettingsDir As String = Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) & "\uMark\Settings\"
 
-    Friend WithEvents RootGrid As Grid
-    Friend WithEvents Menu1 As Menu
-    Friend WithEvents MenuItem1 As MenuItem
-    Friend WithEvents MenuItem3 As MenuItem
-    Friend WithEvents MenuItem9 As MenuItem
-    Friend WithEvents mnuStartWatermarking As MenuItem
-    Friend WithEvents MenuItem2 As MenuItem
-    Friend WithEvents MenuItem5 As MenuItem
-    Friend WithEvents mniAddTextWaterMark2 As MenuItem
-    Friend WithEvents mniAddImageWaterMark2 As MenuItem
-    Friend WithEvents mniAddSaveWateMarks As MenuItem
-    Friend WithEvents MenuItem6 As MenuItem
-    Friend WithEvents MenuItem4 As MenuItem
-    Friend WithEvents MenuItem8 As MenuItem
-    Friend WithEvents MenuItem7 As MenuItem
-    Friend WithEvents mniOptions As MenuItem
-    Friend WithEvents mniExplorerContext As MenuItem
-    Friend WithEvents mnuImportSettings As MenuItem
-    Friend WithEvents mniLanguage As MenuItem
-    Friend WithEvents mniHelp As MenuItem
-    Friend WithEvents MenuItem13 As MenuItem
-    Friend WithEvents MenuItem12 As MenuItem
-    Friend WithEvents MenuItem11 As MenuItem
-    Friend WithEvents mnuTips As MenuItem
-    Friend WithEvents mniRegister As MenuItem
-    Friend WithEvents mnuCheckLatestVersion As MenuItem
-    Friend WithEvents MenuItem10 As MenuItem
-    Friend WithEvents MenuItemFB As MenuItem
-    Friend WithEvents Image3 As Image
-    Friend WithEvents MenuItemWT As MenuItem
-    Friend WithEvents Grid1 As Grid
-    Friend WithEvents Button1 As Button
-    Friend WithEvents lblAddImages As Label
-    Friend WithEvents btnAddFolder As Button
-    Friend WithEvents lblAddFolder As Label
-    Friend WithEvents btnDeleteWaterMark As Button
-    Friend WithEvents Image2 As Image
-    Friend WithEvents mnuRemoveImage As ContextMenu
-    Friend WithEvents mniRemoveSelectedImage As MenuItem
-    Friend WithEvents mniRemoveAllImages As MenuItem
-    Friend WithEvents mniAddTextWatermark As MenuItem
-    Friend WithEvents mniAddImageWatermark As MenuItem
-    Friend WithEvents mniAddSavedWatermark As MenuItem
-    Friend WithEvents lblAddWatermark As Label
-    Friend WithEvents btnMoveUp As Button
-    Friend WithEvents Image1 As Image
-    Friend WithEvents btnMoveDown As Button
-    Friend WithEvents btnDelete As Button
-    Friend WithEvents mnuRemoveWatermark As ContextMenu
-    Friend WithEvents mniRemoveSelectedWaterMark As MenuItem
-    Friend WithEvents mniRemoveAllWatermarks As MenuItem
-    Friend WithEvents btnSaveWatermark As Button
-    Friend WithEvents Button3 As Button
-    Friend WithEvents lblStart As Label
-    Friend WithEvents lblActualSize As Label
-    Friend WithEvents lblFitScreen As Label
-    Friend WithEvents lblZoomIn As Label
-    Friend WithEvents lblZoomOut As Label
-    Friend WithEvents lblFullScreen As Label
-    Friend WithEvents Image4 As Image
-    Friend WithEvents Image6 As Image
-    Friend WithEvents Image7 As Image
-    Friend WithEvents Image5 As Image
-    Friend WithEvents lblVersionStatus As Label
-    Friend WithEvents mniActualSize As MenuItem
-    Friend WithEvents mniFitScreen As MenuItem
-    Friend WithEvents mniZoomIn As MenuItem
-    Friend WithEvents mniZoomout As MenuItem
-    Friend WithEvents mniFullScreen As MenuItem
 
     Public Sub New()
         InitializeComponent()
@@ -143,6 +70,9 @@ Partial Public Class MainWindow
         ElseIf Main.Mode = "Free" Then
             Dim LB As New Label
             LB.Name = "TrialWatermark"
+            LB.Content = General.Phrases("205")
+            LB.HorizontalAlignment = Windows.HorizontalAlignment.Right
+            LB.VerticalAlignment = Windows.VerticalAlignment.Bottom
             CanvasPreview.Children.Add(LB)
         End If
 
@@ -178,6 +108,16 @@ Partial Public Class MainWindow
         If TipsDialog = "1" Then
             Dim tips As New Tips
             tips.ShowDialog()
+        End If
+
+        ' Nothing stored counts as on, as the menu item's XAML shows. The answer arrives on this
+        ' thread through GetLatestVersionCompleted.
+        If GetRegValue(Microsoft.Win32.Registry.CurrentUser, "Software\Landaren\uMark Pro3", "CheckUpdates") = "0" Then
+            mnuCheckForNewVersionOnStartup.IsChecked = False
+        Else
+            Dim objUpdateCheck As New uMark3.Landaren.CheckUpdates
+            AddHandler objUpdateCheck.GetLatestVersionCompleted, AddressOf CheckUpdates_GetLatestVersionCompleted
+            objUpdateCheck.GetLatestVersionAsync("uMark Professional")
         End If
 
     End Sub
@@ -299,7 +239,7 @@ Partial Public Class MainWindow
             Next
             ' ShowDialog returned True, so at least one file was picked and LastImage is not
             ' empty. The folder of the last file is stored for next time.
-            Main.SetRegValue(Microsoft.Win32.Registry.CurrentUser, "Software\Landaren\uMark Pro3", "LastImagesPath", Path.GetDirectoryName(LastImage))
+            Main.SetRegValue(Microsoft.Win32.Registry.CurrentUser, "Software\Landaren\uMark Pro3", "LastImagesPath", IO.Path.GetDirectoryName(LastImage))
             ' The first image is selected only when nothing is selected yet, so an existing
             ' selection is kept when more images are added.
             If lstImages.HasItems = True And lstImages.SelectedIndex = -1 Then

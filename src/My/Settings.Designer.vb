@@ -209,6 +209,16 @@ Namespace My
                 Return CType(Me("uMarkV3_Landaren_CheckUpdates"),String)
             End Get
         End Property
+        
+        <Global.System.Configuration.ApplicationSettingsBaseAttribute(),  _
+         Global.System.Configuration.ApplicationScopedSettingAttribute(),  _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+         Global.System.Configuration.DefaultSettingValueAttribute("http://alternate.landaren.example/CheckKey.aspx")>  _
+        Public ReadOnly Property uMarkV3_Landaren_CheckKey() As String
+            Get
+                Return CType(Me("uMarkV3_Landaren_CheckKey"),String)
+            End Get
+        End Property
     End Class
 End Namespace
 
