@@ -85,19 +85,17 @@ Public Module General
     ''' </summary>
     Public Function GetEXIFValue(ByVal Tag As Integer, ByVal ImagePath As String) As Object
         Try
-            Using Stream As New FileStream(ImagePath, FileMode.Open, FileAccess.Read)
-                Using Img As System.Drawing.Image = System.Drawing.Image.FromStream(Stream, False, False)
-                    If Not Img.PropertyIdList.Contains(Tag) Then Return ""
-                    Dim Item As PropertyItem = Img.GetPropertyItem(Tag)
-                    Select Case Item.Type
-                        Case 3
-                            Return CInt(BitConverter.ToUInt16(Item.Value, 0))
-                        Case 4
-                            Return CLng(BitConverter.ToUInt32(Item.Value, 0))
-                        Case Else
-                            Return Item.Value
-                    End Select
-                End Using
+            Using Img As System.Drawing.Image = System.Drawing.Image.FromFile(ImagePath)
+                If Not Img.PropertyIdList.Contains(Tag) Then Return ""
+                Dim Item As PropertyItem = Img.GetPropertyItem(Tag)
+                Select Case Item.Type
+                    Case 3
+                        Return CInt(BitConverter.ToUInt16(Item.Value, 0))
+                    Case 4
+                        Return CLng(BitConverter.ToUInt32(Item.Value, 0))
+                    Case Else
+                        Return Item.Value
+                End Select
             End Using
         Catch ex As Exception
             Return ""
