@@ -46,30 +46,35 @@ Partial Public Class MainWindow
             Case ".jpeg", ".jpg"
 
                 ' JPEG output reopens the source file to copy its metadata and colour contexts, so
-                ' the source must still be readable at save time.
-                Dim FileStream As New FileStream(OriginalFile, FileMode.Open, FileAccess.Read)
+                ' the source must still be readable at save time. The decoder fits the source's
+                ' format, and only a JPEG source gives metadata that a JPEG frame can carry.
+                Using FileStream As New FileStream(OriginalFile, FileMode.Open, FileAccess.Read)
 
-                Dim BitmapDecoder As New JpegBitmapDecoder(FileStream, BitmapCreateOptions.PreservePixelFormat, BitmapCacheOption.Default)
+                    Dim BitmapDecoder As BitmapDecoder = Imaging.BitmapDecoder.Create(FileStream, BitmapCreateOptions.PreservePixelFormat, BitmapCacheOption.OnLoad)
 
-                ' clone the MetaData from the original file
-                Dim DestinationMetadata As BitmapMetadata = BitmapDecoder.Frames(0).Metadata.Clone
+                    ' clone the MetaData from the original file
+                    Dim DestinationMetadata As BitmapMetadata = Nothing
+                    If TypeOf BitmapDecoder Is JpegBitmapDecoder Then
+                        DestinationMetadata = BitmapDecoder.Frames(0).Metadata.Clone
 
-                ' The actual rotation is lost after rendering image to preview, therefore preserve the original orientation information
-                ' relevant only for landscape images
-                ' Always use landscape orientation. That is maximum compatibility.
-                '[Landscape]	Horizontal (normal)	Mirror horizontal	Rotate 180		Mirror vertical			Mirror horizontal and rotate 270 CW		Rotate 90 CW (rotate 270 CCW)	Mirror horizontal and rotate 90 CW (rotate 270 CCW)	Rotate 270 CW (rotate 90 CCW)
-                'EXIF Orientation value 	1	2	3	4	5	6	7	8
+                        ' The actual rotation is lost after rendering image to preview, therefore preserve the original orientation information
+                        ' relevant only for landscape images
+                        ' Always use landscape orientation. That is maximum compatibility.
+                        '[Landscape]	Horizontal (normal)	Mirror horizontal	Rotate 180		Mirror vertical			Mirror horizontal and rotate 270 CW		Rotate 90 CW (rotate 270 CCW)	Mirror horizontal and rotate 90 CW (rotate 270 CCW)	Rotate 270 CW (rotate 90 CCW)
+                        'EXIF Orientation value 	1	2	3	4	5	6	7	8
 
-                DestinationMetadata.SetQuery("/app1/ifd/exif:{uint=274}", "1")
+                        DestinationMetadata.SetQuery("/app1/ifd/exif:{uint=274}", "1")
+                    End If
 
-                Dim orig As New BitmapImage(New Uri("file://" & OriginalFile))
-                Dim MyJpegEncoder As New JpegBitmapEncoder()
-                MyJpegEncoder.QualityLevel = Quality
-                theImageEncoder = MyJpegEncoder
+                    Dim orig As New BitmapImage(New Uri("file://" & OriginalFile.Replace("%", "%25").Replace("#", "%23")))
+                    Dim MyJpegEncoder As New JpegBitmapEncoder()
+                    MyJpegEncoder.QualityLevel = Quality
+                    theImageEncoder = MyJpegEncoder
 
-                ' The frame takes the rendered pixels but the source's metadata and colour
-                ' contexts. EXIF data and the colour profile survive only for JPEG output.
-                theImageEncoder.Frames.Add(BitmapFrame.Create(renderBmp, Nothing, DestinationMetadata, BitmapDecoder.Frames(0).ColorContexts))
+                    ' The frame takes the rendered pixels but the source's metadata and colour
+                    ' contexts. EXIF data and the colour profile survive only for JPEG output.
+                    theImageEncoder.Frames.Add(BitmapFrame.Create(renderBmp, Nothing, DestinationMetadata, BitmapDecoder.Frames(0).ColorContexts))
+                End Using
 
             ' The non-JPEG formats get the rendered pixels only, with no metadata.
             Case Is = ".png"
@@ -139,7 +144,7 @@ Partial Public Class MainWindow
         Dim renderBmp As New RenderTargetBitmap(CInt(viewSize.Width), CInt(viewSize.Height), 96, 96, PixelFormats.Default)
         renderBmp.Render(controlToConvert)
 
-        Dim theImageEncoder As BitmapEncoder
+        Dim theImageEncoder As BitmapEncoder = New PngBitmapEncoder()
 
         theImageEncoder.Frames.Add(BitmapFrame.Create(renderBmp))
 
@@ -211,7 +216,7 @@ Partial Public Class MainWindow
             Dim RotateBitmap As New System.Windows.Media.Imaging.BitmapImage()
 
             RotateBitmap.BeginInit()
-            RotateBitmap.UriSource = New Uri("file://" & File)
+            RotateBitmap.UriSource = New Uri("file://" & File.Replace("%", "%25").Replace("#", "%23"))
 
             Dim OrientationValue As Object = General.GetEXIFValue(274, File)
 
@@ -418,6 +423,7 @@ Partial Public Class MainWindow
 
         Catch ex As Exception
             MsgBox(General.Phrases.Item("41") + ex.ToString)
+            Dispatcher.Invoke(New EnableDisableControls(AddressOf EnableControls))
             WaterMarkInProgress = False
         End Try
 
@@ -488,8 +494,8 @@ Partial Public Class MainWindow
     Public Function GetImageList() As String
         Dim ImageList As String = ""
 
-        For Each ImageFile As String In lstImages.Items
-            ImageList = ImageList & ImageFile & ";"
+        For Each ImageItem As ListBoxItem In lstImages.Items
+            ImageList = ImageList & CStr(CType(CType(ImageItem.Content, StackPanel).Children.Item(1), Label).Content) & ";"
         Next
 
         Return ImageList

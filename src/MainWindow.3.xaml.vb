@@ -185,7 +185,7 @@ Partial Public Class MainWindow
                 Dim element As XmlElement = node.ChildNodes(i)
                 Select Case element.Name
                     Case "Text"
-                        watermark.Text = element.ChildNodes(0).Value
+                        watermark.Text = element.InnerText
                     Case "Font"
                         ' Font children are read by position in the order the save code writes
                         ' them: Name, Bold, Italic, Underline, Strike, Size, then IsRelative.

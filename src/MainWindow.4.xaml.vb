@@ -430,7 +430,7 @@ Partial Public Class MainWindow
             ' between BeginInit and EndInit, because a BitmapImage cannot be changed after
             ' EndInit. An empty value leaves the image unrotated.
             Dim EXIFOrientation As Object = uMark3.General.GetEXIFValue(274, ImgFile)
-            bmp.UriSource = New Uri("file://" & ImgFile)
+            bmp.UriSource = New Uri("file://" & ImgFile.Replace("%", "%25").Replace("#", "%23"))
             If EXIFOrientation.ToString <> "" Then
                 bmp.Rotation = GetRotationFromOrientation(CInt(EXIFOrientation))
             End If
@@ -445,7 +445,7 @@ Partial Public Class MainWindow
             Dim ImgFile As String = CStr(imgPreview.Tag)
             ' Reloads the file with no Rotation set, so the preview returns to the stored pixel
             ' orientation.
-            Dim bmp As New System.Windows.Media.Imaging.BitmapImage(New Uri("file://" & ImgFile))
+            Dim bmp As New System.Windows.Media.Imaging.BitmapImage(New Uri("file://" & ImgFile.Replace("%", "%25").Replace("#", "%23")))
             imgPreview.Source = bmp
         End If
     End Sub

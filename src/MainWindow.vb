@@ -106,7 +106,7 @@ Partial Public Class MainWindow
 
         bi = New BitmapImage()
         bi.BeginInit()
-        bi.UriSource = New Uri("file://" + imgPath)
+        bi.UriSource = New Uri("file://" + imgPath.Replace("%", "%25").Replace("#", "%23"))
 
         Dim ori = General.GetEXIFValue(274, imgPath)
         If ori.ToString <> "" Then
@@ -291,6 +291,7 @@ Partial Public Class MainWindow
         ' Example: 10% of 1000 px is 100 px, and at 96 DPI that is 100 * 72 / 96 = 75. The result
         ' is stored as an Integer.
         MyFontSize = (((Percent / 100) * Height) * 72) / g.DpiX
+        g.Dispose()
 
         Return MyFontSize
     End Function
@@ -373,7 +374,7 @@ Partial Public Class MainWindow
         Else
             If File.Exists(w.ImagePath) Then
                 Dim watermarkImage As New Image
-                bi = New BitmapImage(New Uri("file://" & w.ImagePath))
+                bi = New BitmapImage(New Uri("file://" & w.ImagePath.Replace("%", "%25").Replace("#", "%23")))
 
                 Dim iatt As System.Drawing.Imaging.ImageAttributes
                 Dim bmimg As System.Drawing.Image
@@ -752,7 +753,7 @@ Partial Public Class MainWindow
 
         If File.Exists(FileName) Then
             imgExts.Add("JPG") : imgExts.Add("JPEG") : imgExts.Add("PNG") : imgExts.Add("BMP")
-            imgExts.Add("GIF") : imgExts.Add("GIF") : imgExts.Add("TIFF")
+            imgExts.Add("GIF") : imgExts.Add("TIF") : imgExts.Add("TIFF")
 
             ' The extension is compared without its dot and in upper case. For example,
             ' "photo.Jpg" gives "JPG".

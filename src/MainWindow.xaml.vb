@@ -87,8 +87,8 @@ Partial Public Class MainWindow
             ' This reads InstallPath from the "uMark Pro" key, not "uMark Pro3". The import is
             ' offered only when a Settings folder exists under that path.
             Dim InstallDir As String = GetRegValue(Microsoft.Win32.Registry.CurrentUser, "Software\Landaren\uMark Pro", "InstallPath")
-            InstallDir = InstallDir & "\Settings"
             If Not String.IsNullOrEmpty(InstallDir) Then
+                InstallDir = InstallDir & "\Settings"
                 If Directory.Exists(InstallDir) Then
                     If MsgBox(General.Phrases("171"), MsgBoxStyle.Question + vbYesNo) = vbYes Then
                         Main.ImportOldSettings()

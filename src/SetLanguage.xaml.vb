@@ -20,10 +20,11 @@ Public Class SetLanguage
 
             Dim strXMLServerLocation As String = "http://languages.example/Products/uMark/Lang/default.xml"
 
-            Dim webClient As New System.Net.WebClient
-            webClient.Encoding = System.Text.Encoding.UTF8
-            Dim result As String = webClient.DownloadString(strXMLServerLocation)
-            webClient.Dispose()
+            Dim result As String
+            Using webClient As New System.Net.WebClient
+                webClient.Encoding = System.Text.Encoding.UTF8
+                result = webClient.DownloadString(strXMLServerLocation)
+            End Using
 
             lbLanguages.Items.Clear()
 
@@ -57,7 +58,7 @@ Public Class SetLanguage
     End Sub
 
     Private Sub Button1_Click(ByVal sender As System.Object, ByVal e As System.Windows.RoutedEventArgs) Handles Button1.Click
-        If CType(cmbLanguage.SelectedItem, ComboBoxItem).Tag <> General.Lang Then
+        If cmbLanguage.SelectedItem IsNot Nothing AndAlso CType(cmbLanguage.SelectedItem, ComboBoxItem).Tag <> General.Lang Then
             General.Lang = CType(cmbLanguage.SelectedItem, ComboBoxItem).Tag
             SetRegValue(Microsoft.Win32.Registry.CurrentUser, "Software\Landaren\uMark Pro3", "Lang", General.Lang)
             MsgBox(General.Phrases("183"), MsgBoxStyle.Information)
