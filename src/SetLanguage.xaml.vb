@@ -1,5 +1,5 @@
 Imports System.Xml
-Imports Landaren.SharpZipLib.Zip
+Imports ICSharpCode.SharpZipLib.Zip
 Imports System.Windows
 Imports System.Windows.Controls
 Imports System.Windows.Input
