@@ -7,8 +7,6 @@ Imports System.Windows.Threading
 Imports System.Windows.Media
 Imports System.Windows.Media.Animation
 Imports System.Drawing.Drawing2D
-Imports Microsoft.WindowsAPICodePack.ApplicationServices
-Imports System.Deployment.Application
 Imports uMark3.Landaren
 
 Partial Public Class MainWindow

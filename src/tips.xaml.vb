@@ -1,6 +1,4 @@
 Imports System.Windows.Threading
-Imports uMark3.Functions
-Imports uMark3.Enums
 Imports Microsoft.Win32
 Imports uMark3.Main
 
