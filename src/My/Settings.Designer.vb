@@ -44,8 +44,7 @@ Namespace My
             End Get
         End Property
         
-        <Global.System.Configuration.ApplicationSettingsBaseAttribute(),  _
-         Global.System.Configuration.UserScopedSettingAttribute(),  _
+        <Global.System.Configuration.UserScopedSettingAttribute(),  _
          Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
          Global.System.Configuration.DefaultSettingValueAttribute("")>  _
         Public Property LastFooter() As String
@@ -57,8 +56,7 @@ Namespace My
             End Set
         End Property
         
-        <Global.System.Configuration.ApplicationSettingsBaseAttribute(),  _
-         Global.System.Configuration.UserScopedSettingAttribute(),  _
+        <Global.System.Configuration.UserScopedSettingAttribute(),  _
          Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
          Global.System.Configuration.DefaultSettingValueAttribute("True")>  _
         Public Property SetupSourceTrust() As Boolean
@@ -70,8 +68,7 @@ Namespace My
             End Set
         End Property
         
-        <Global.System.Configuration.ApplicationSettingsBaseAttribute(),  _
-         Global.System.Configuration.UserScopedSettingAttribute(),  _
+        <Global.System.Configuration.UserScopedSettingAttribute(),  _
          Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
          Global.System.Configuration.DefaultSettingValueAttribute("''")>  _
         Public Property LastTestCourse() As String
@@ -83,8 +80,7 @@ Namespace My
             End Set
         End Property
         
-        <Global.System.Configuration.ApplicationSettingsBaseAttribute(),  _
-         Global.System.Configuration.UserScopedSettingAttribute(),  _
+        <Global.System.Configuration.UserScopedSettingAttribute(),  _
          Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
          Global.System.Configuration.DefaultSettingValueAttribute("<QuestionFile />")>  _
         Public Property LastTestQuestionFile() As String
@@ -96,8 +92,7 @@ Namespace My
             End Set
         End Property
         
-        <Global.System.Configuration.ApplicationSettingsBaseAttribute(),  _
-         Global.System.Configuration.UserScopedSettingAttribute(),  _
+        <Global.System.Configuration.UserScopedSettingAttribute(),  _
          Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
          Global.System.Configuration.DefaultSettingValueAttribute("False")>  _
         Public Property InitialProgramWarning() As Boolean
@@ -109,8 +104,7 @@ Namespace My
             End Set
         End Property
         
-        <Global.System.Configuration.ApplicationSettingsBaseAttribute(),  _
-         Global.System.Configuration.UserScopedSettingAttribute(),  _
+        <Global.System.Configuration.UserScopedSettingAttribute(),  _
          Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
          Global.System.Configuration.DefaultSettingValueAttribute("disabled")>  _
         Public Property SaveWorkspace() As String
@@ -122,8 +116,7 @@ Namespace My
             End Set
         End Property
         
-        <Global.System.Configuration.ApplicationSettingsBaseAttribute(),  _
-         Global.System.Configuration.UserScopedSettingAttribute(),  _
+        <Global.System.Configuration.UserScopedSettingAttribute(),  _
          Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
          Global.System.Configuration.DefaultSettingValueAttribute("20")>  _
         Public Property NumberConsecutiveTests() As Integer
@@ -135,8 +128,7 @@ Namespace My
             End Set
         End Property
         
-        <Global.System.Configuration.ApplicationSettingsBaseAttribute(),  _
-         Global.System.Configuration.UserScopedSettingAttribute(),  _
+        <Global.System.Configuration.UserScopedSettingAttribute(),  _
          Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
          Global.System.Configuration.DefaultSettingValueAttribute("True")>  _
         Public Property EnableBackups() As Boolean
@@ -148,8 +140,7 @@ Namespace My
             End Set
         End Property
         
-        <Global.System.Configuration.ApplicationSettingsBaseAttribute(),  _
-         Global.System.Configuration.UserScopedSettingAttribute(),  _
+        <Global.System.Configuration.UserScopedSettingAttribute(),  _
          Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
          Global.System.Configuration.DefaultSettingValueAttribute("True")>  _
         Public Property SaveDefaultPath() As Boolean
@@ -161,8 +152,7 @@ Namespace My
             End Set
         End Property
         
-        <Global.System.Configuration.ApplicationSettingsBaseAttribute(),  _
-         Global.System.Configuration.UserScopedSettingAttribute(),  _
+        <Global.System.Configuration.UserScopedSettingAttribute(),  _
          Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
          Global.System.Configuration.DefaultSettingValueAttribute("True")>  _
         Public Property AutoCheckUpdates() As Boolean
@@ -174,8 +164,7 @@ Namespace My
             End Set
         End Property
         
-        <Global.System.Configuration.ApplicationSettingsBaseAttribute(),  _
-         Global.System.Configuration.UserScopedSettingAttribute(),  _
+        <Global.System.Configuration.UserScopedSettingAttribute(),  _
          Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
          Global.System.Configuration.DefaultSettingValueAttribute("5")>  _
         Public Property BackupDirectoryLimit() As Integer
@@ -187,8 +176,7 @@ Namespace My
             End Set
         End Property
         
-        <Global.System.Configuration.ApplicationSettingsBaseAttribute(),  _
-         Global.System.Configuration.UserScopedSettingAttribute(),  _
+        <Global.System.Configuration.UserScopedSettingAttribute(),  _
          Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
          Global.System.Configuration.DefaultSettingValueAttribute("30")>  _
         Public Property TimeBetweenBackup() As Integer
@@ -200,8 +188,7 @@ Namespace My
             End Set
         End Property
         
-        <Global.System.Configuration.ApplicationSettingsBaseAttribute(),  _
-         Global.System.Configuration.ApplicationScopedSettingAttribute(),  _
+        <Global.System.Configuration.ApplicationScopedSettingAttribute(),  _
          Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
          Global.System.Configuration.DefaultSettingValueAttribute("http://alternate.landaren.example/CheckUpdates.asmx")>  _
         Public ReadOnly Property uMarkV3_Landaren_CheckUpdates() As String
@@ -210,8 +197,7 @@ Namespace My
             End Get
         End Property
         
-        <Global.System.Configuration.ApplicationSettingsBaseAttribute(),  _
-         Global.System.Configuration.ApplicationScopedSettingAttribute(),  _
+        <Global.System.Configuration.ApplicationScopedSettingAttribute(),  _
          Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
          Global.System.Configuration.DefaultSettingValueAttribute("http://alternate.landaren.example/CheckKey.aspx")>  _
         Public ReadOnly Property uMarkV3_Landaren_CheckKey() As String
