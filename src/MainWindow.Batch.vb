@@ -32,7 +32,7 @@ Partial Public Class MainWindow
         Dim renderBmp As New RenderTargetBitmap(CInt(viewSize.Width), CInt(viewSize.Height), 96, 96, PixelFormats.Default)
         renderBmp.Render(controlToConvert)
 
-        ' Width and Height are the output size from GetListItem. The preview grid is sized to the
+        ' Width and Height are the output size from SaveListItem. The preview grid is sized to the
         ' image's pixel size, so a mismatch means the user asked for a resize.
         If Not (controlToConvert.ActualWidth = Width And controlToConvert.ActualHeight = Height) Then
 
@@ -192,7 +192,7 @@ Partial Public Class MainWindow
     ''' Processes list item i (zero-based) on the UI thread. It returns False when the item has no
     ''' path or when no output folder is set, because then nothing is saved.
     ''' </summary>
-    Private Function GetListItem(ByVal i As Integer) As Boolean
+    Private Function SaveListItem(ByVal i As Integer) As Boolean
 
         Dim result As Boolean
 
@@ -247,8 +247,8 @@ Partial Public Class MainWindow
             imgPreview.Height = RotateBitmap.PixelHeight
             CanvasPreview.Width = imgPreview.Width
             CanvasPreview.Height = imgPreview.Height
-            ActualWidth = CInt(imgPreview.Width)
-            ActualHeight = CInt(imgPreview.Height)
+            ImagePixelWidth = CInt(imgPreview.Width)
+            ImagePixelHeight = CInt(imgPreview.Height)
 
             If OutputFormat.ResizeImage Then
                 'get ratio
@@ -393,7 +393,7 @@ Partial Public Class MainWindow
             SuccessiveFailed = 0
 
             For CurrentImage As Integer = 0 To lstImages.Items.Count - 1
-                If lstImages.Dispatcher.Invoke(New GetListBoxItem(AddressOf GetListItem), CurrentImage) Then
+                If lstImages.Dispatcher.Invoke(New SaveListBoxItem(AddressOf SaveListItem), CurrentImage) Then
                     Skipped += 1
                 End If
 
@@ -457,7 +457,7 @@ Partial Public Class MainWindow
                 Next
 
                 DisableControls()
-                ' The options are captured once here, and GetListItem reads them for every image
+                ' The options are captured once here, and SaveListItem reads them for every image
                 ' in the batch.
                 OutputFormat = OutputOptionsWindow.Instance.OutputFormat
 
@@ -656,5 +656,5 @@ Partial Public Class MainWindow
 
 End Class
 
-Public Delegate Function GetListBoxItem(ByVal i As Integer) As Boolean
+Public Delegate Function SaveListBoxItem(ByVal i As Integer) As Boolean
 Public Delegate Sub EnableDisableControls()

@@ -116,9 +116,9 @@ Partial Public Class MainWindow
     Private Sub DisableControls()
         btnAddFolder.IsEnabled = False
         btnAddWatermark.IsEnabled = False
-        btnDelete.IsEnabled = False
+        btnDeleteWatermark.IsEnabled = False
         Button1.IsEnabled = False
-        btnDeleteWaterMark.IsEnabled = False
+        btnRemoveImage.IsEnabled = False
         btnFullSize.IsEnabled = False
         btnFitScreen.IsEnabled = False
         btnZoomIn.IsEnabled = False
@@ -126,7 +126,6 @@ Partial Public Class MainWindow
         btnFullScreen.IsEnabled = False
         btnMoveUp.IsEnabled = False
         btnMoveDown.IsEnabled = False
-        btnDelete.IsEnabled = False
         Button3.IsEnabled = False
         Me.Cursor = System.Windows.Input.Cursors.Wait
         MenuItem5.IsEnabled = False
@@ -139,9 +138,9 @@ Partial Public Class MainWindow
     Private Sub EnableControls()
         btnAddFolder.IsEnabled = True
         btnAddWatermark.IsEnabled = True
-        btnDelete.IsEnabled = True
+        btnDeleteWatermark.IsEnabled = True
         Button1.IsEnabled = True
-        btnDeleteWaterMark.IsEnabled = True
+        btnRemoveImage.IsEnabled = True
         btnFullSize.IsEnabled = True
         btnFitScreen.IsEnabled = True
         btnZoomIn.IsEnabled = True
@@ -149,7 +148,6 @@ Partial Public Class MainWindow
         btnFullScreen.IsEnabled = True
         btnMoveUp.IsEnabled = True
         btnMoveDown.IsEnabled = True
-        btnDelete.IsEnabled = True
         Button3.IsEnabled = True
         Me.Cursor = System.Windows.Input.Cursors.Arrow
         MenuItem5.IsEnabled = True
@@ -322,7 +320,7 @@ Partial Public Class MainWindow
     Private Sub mniTheme_Click(sender As Object, e As RoutedEventArgs) Handles mniSilverTheme.Click, mniBlueTheme.Click, mniBlackTheme.Click
         CType(CType(sender, MenuItem).Icon, RadioButton).IsChecked = True
     End Sub
-    Private Sub mnuWatermarkOnlyAddRemovableControls_Click(sender As Object, e As RoutedEventArgs) Handles mnuWatermarkOnlyAddRemovableControls.Click
+    Private Sub mnuMakeSimpleWatermarks_Click(sender As Object, e As RoutedEventArgs) Handles mnuMakeSimpleWatermarks.Click
         ' The watermarks are redrawn with or without macro expansion.
         If imgPreview.Tag IsNot Nothing Then RefreshWatermarks()
     End Sub

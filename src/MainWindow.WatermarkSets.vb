@@ -121,14 +121,14 @@ Partial Public Class MainWindow
     Private Sub btnMoveDown_Click(sender As System.Object, e As System.Windows.RoutedEventArgs) Handles btnMoveDown.Click
         MoveDown()
     End Sub
-    Private Sub btnDelete_Click(sender As System.Object, e As System.Windows.RoutedEventArgs) Handles btnDelete.Click
+    Private Sub btnDeleteWatermark_Click(sender As System.Object, e As System.Windows.RoutedEventArgs) Handles btnDeleteWatermark.Click
         ' Delete opens a menu above the button instead of deleting directly. The menu items decide
         ' what gets removed.
-        mnuRemoveWatermark.PlacementTarget = btnDelete
+        mnuRemoveWatermark.PlacementTarget = btnDeleteWatermark
         mnuRemoveWatermark.Placement = PlacementMode.Top
         mnuRemoveWatermark.IsOpen = True
     End Sub
-    Private Sub mniAddSavedWatermark_Click(sender As System.Object, e As System.Windows.RoutedEventArgs) Handles mniAddSavedWatermark.Click, mniAddSaveWateMarks.Click
+    Private Sub mniAddSavedWatermark_Click(sender As System.Object, e As System.Windows.RoutedEventArgs) Handles mniAddSavedWatermark.Click, mniLoadWatermarks.Click
         If Mode <> "Free" Then
             Dim Loadset As New LoadSettings
             If Loadset.ShowDialog Then
@@ -246,7 +246,7 @@ Partial Public Class MainWindow
         ' Watermark editing is disabled while no image is loaded.
         If lstImages.Items.Count < 1 Then
             btnAddWatermark.IsEnabled = False
-            btnDelete.IsEnabled = False
+            btnDeleteWatermark.IsEnabled = False
             btnMoveUp.IsEnabled = False
             btnMoveDown.IsEnabled = False
             Button3.IsEnabled = False
@@ -254,7 +254,7 @@ Partial Public Class MainWindow
             lvWatermarks.ContextMenu.IsEnabled = False
         Else
             btnAddWatermark.IsEnabled = True
-            btnDelete.IsEnabled = True
+            btnDeleteWatermark.IsEnabled = True
             btnMoveUp.IsEnabled = True
             btnMoveDown.IsEnabled = True
             Button3.IsEnabled = True
@@ -262,8 +262,8 @@ Partial Public Class MainWindow
             lvWatermarks.ContextMenu.IsEnabled = True
         End If
     End Sub
-    Private Sub btnDeleteWaterMark_Click(sender As System.Object, e As System.Windows.RoutedEventArgs) Handles btnDeleteWaterMark.Click
-        mnuRemoveImage.PlacementTarget = btnDeleteWaterMark
+    Private Sub btnRemoveImage_Click(sender As System.Object, e As System.Windows.RoutedEventArgs) Handles btnRemoveImage.Click
+        mnuRemoveImage.PlacementTarget = btnRemoveImage
         mnuRemoveImage.Placement = PlacementMode.Top
         mnuRemoveImage.IsOpen = True
     End Sub

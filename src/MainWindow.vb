@@ -11,8 +11,8 @@ Partial Public Class MainWindow
     Inherits System.Windows.Window
 
     Private WMarkCount As Integer
-    Public ActualWidth As Integer
-    Public ActualHeight As Integer
+    Public ImagePixelWidth As Integer
+    Public ImagePixelHeight As Integer
     Private FitScreenMode As Boolean
     Private WaterMarkInProgress As Boolean
 
@@ -130,8 +130,8 @@ Partial Public Class MainWindow
 
         ' These fields hold the image pixel size used for relative font sizes. They must be set
         ' before RefreshWatermarks runs below.
-        ActualWidth = CInt(imgPreview.Width)
-        ActualHeight = CInt(imgPreview.Height)
+        ImagePixelWidth = CInt(imgPreview.Width)
+        ImagePixelHeight = CInt(imgPreview.Height)
 
         RefreshWatermarks()
 
@@ -324,16 +324,16 @@ Partial Public Class MainWindow
         Dim WMarkFontSize As Integer = w.FontSize
 
         If w.IsRelative Then
-            ' ActualHeight holds the preview image's pixel height, not the window's. It is set in
+            ' ImagePixelHeight holds the preview image's pixel height. It is set in
             ' lstImages_SelectionChanged before RefreshWatermarks.
-            WMarkFontSize = GetFontFromHeight(ActualHeight, w.FontSize)
+            WMarkFontSize = GetFontFromHeight(ImagePixelHeight, w.FontSize)
         End If
 
         If w.Type = WatermarkType.Text Then
             watermarkText = New TextBlock()
 
             ' As simple text, the watermark shows its text as typed, without macro expansion.
-            If mnuWatermarkOnlyAddRemovableControls.IsChecked Then
+            If mnuMakeSimpleWatermarks.IsChecked Then
                 watermarkText.Text = w.Text
             Else
                 watermarkText.Text = ParseMacros(w.Text, imgPreview.Tag.ToString)

@@ -140,7 +140,7 @@ Partial Public Class MainWindow
             Me.MenuItem2.Header = General.Phrases("19")
             Me.mniAddTextWaterMark2.Header = General.Phrases("9")
             Me.mniAddImageWaterMark2.Header = General.Phrases("6")
-            Me.mniAddSaveWateMarks.Header = General.Phrases("8")
+            Me.mniLoadWatermarks.Header = General.Phrases("8")
             Me.MenuItem6.Header = General.Phrases("35")
             Me.MenuItem4.Header = General.Phrases("27")
             Me.MenuItem8.Header = General.Phrases("26")

@@ -1,5 +1,5 @@
 ''' <summary>
-''' The output options of one batch, as chosen in OutputOptionsWindow and read by GetListItem.
+''' The output options of one batch, as chosen in OutputOptionsWindow and read by SaveListItem.
 ''' </summary>
 Public Class OutputOptions
     Public Enum ResizeType
