@@ -429,7 +429,7 @@ Partial Public Class MainWindow
 
     End Sub
 
-    Private Sub Button3_Click(ByVal sender As System.Object, ByVal e As System.Windows.RoutedEventArgs) Handles mnuStartWatermarking.Click, Button3.Click
+    Private Sub btnBatchSave_Click(ByVal sender As System.Object, ByVal e As System.Windows.RoutedEventArgs) Handles mnuStartWatermarking.Click, btnBatchSave.Click
         If lstImages.Items.Count < 1 Then
             MsgBox(General.Phrases.Item("30"), MsgBoxStyle.OkOnly)
             Exit Sub
@@ -501,7 +501,7 @@ Partial Public Class MainWindow
         Return ImageList
     End Function
 
-    Private Sub btnAddFolder_Click(ByVal sender As System.Object, ByVal e As System.Windows.RoutedEventArgs) Handles MenuItem9.Click, btnAddFolder.Click
+    Private Sub btnAddFolder_Click(ByVal sender As System.Object, ByVal e As System.Windows.RoutedEventArgs) Handles mniAddFolder.Click, btnAddFolder.Click
         Main.ImageAmountMsg = False
         Dim ResultDilog As New AddFolder
 
@@ -538,7 +538,7 @@ Partial Public Class MainWindow
         End Try
     End Sub
 
-    Private Sub MenuItem3_Click(ByVal sender As System.Object, ByVal e As System.Windows.RoutedEventArgs) Handles MenuItem3.Click
+    Private Sub mniOpenImages_Click(ByVal sender As System.Object, ByVal e As System.Windows.RoutedEventArgs) Handles mniOpenImages.Click
         Main.ImageAmountMsg = False
         Dim Ofd As New OpenFileDialog
 
@@ -562,11 +562,11 @@ Partial Public Class MainWindow
         End If
     End Sub
 
-    Private Sub MenuItem4_Click(ByVal sender As System.Object, ByVal e As System.Windows.RoutedEventArgs) Handles MenuItem4.Click
+    Private Sub mniMoveUp_Click(ByVal sender As System.Object, ByVal e As System.Windows.RoutedEventArgs) Handles mniMoveUp.Click
         MoveUp()
     End Sub
 
-    Private Sub MenuItem6_Click(ByVal sender As System.Object, ByVal e As System.Windows.RoutedEventArgs) Handles MenuItem6.Click
+    Private Sub mniDeleteWatermark_Click(ByVal sender As System.Object, ByVal e As System.Windows.RoutedEventArgs) Handles mniDeleteWatermark.Click
         RemoveSelectedWatermark()
     End Sub
 

@@ -76,7 +76,7 @@ Partial Public Class MainWindow
         Main.ImportOldSettings()
     End Sub
 
-    Private Sub MenuItem10_Click(sender As Object, e As RoutedEventArgs) Handles MenuItem10.Click
+    Private Sub mniAbout_Click(sender As Object, e As RoutedEventArgs) Handles mniAbout.Click
         Dim objAbout As New About
         objAbout.ShowDialog()
     End Sub
@@ -90,7 +90,7 @@ Partial Public Class MainWindow
         End If
     End Sub
 
-    Private Sub MenuItem11_Click(sender As System.Object, e As System.Windows.RoutedEventArgs) Handles MenuItem11.Click
+    Private Sub mniContactUs_Click(sender As System.Object, e As System.Windows.RoutedEventArgs) Handles mniContactUs.Click
         Process.Start("http://www.vendor.example/Contact.aspx?s=uMark")
     End Sub
 
@@ -99,7 +99,7 @@ Partial Public Class MainWindow
         frm.ShowDialog()
     End Sub
 
-    Private Sub MenuItem12_Click(sender As System.Object, e As System.Windows.RoutedEventArgs) Handles MenuItem12.Click
+    Private Sub mniVideoTutorials_Click(sender As System.Object, e As System.Windows.RoutedEventArgs) Handles mniVideoTutorials.Click
         Process.Start("http://www.vendor.example/Products/umark/Videos.aspx")
     End Sub
 
@@ -117,7 +117,7 @@ Partial Public Class MainWindow
         btnAddFolder.IsEnabled = False
         btnAddWatermark.IsEnabled = False
         btnDeleteWatermark.IsEnabled = False
-        Button1.IsEnabled = False
+        btnOpen.IsEnabled = False
         btnRemoveImage.IsEnabled = False
         btnFullSize.IsEnabled = False
         btnFitScreen.IsEnabled = False
@@ -126,10 +126,10 @@ Partial Public Class MainWindow
         btnFullScreen.IsEnabled = False
         btnMoveUp.IsEnabled = False
         btnMoveDown.IsEnabled = False
-        Button3.IsEnabled = False
+        btnBatchSave.IsEnabled = False
         Me.Cursor = System.Windows.Input.Cursors.Wait
-        MenuItem5.IsEnabled = False
-        MenuItem1.IsEnabled = False
+        mnuWatermark.IsEnabled = False
+        mnuFile.IsEnabled = False
         lvWatermarks.IsEnabled = False
         lstImages.ContextMenu.IsEnabled = False
         lvWatermarks.ContextMenu.IsEnabled = False
@@ -139,7 +139,7 @@ Partial Public Class MainWindow
         btnAddFolder.IsEnabled = True
         btnAddWatermark.IsEnabled = True
         btnDeleteWatermark.IsEnabled = True
-        Button1.IsEnabled = True
+        btnOpen.IsEnabled = True
         btnRemoveImage.IsEnabled = True
         btnFullSize.IsEnabled = True
         btnFitScreen.IsEnabled = True
@@ -148,10 +148,10 @@ Partial Public Class MainWindow
         btnFullScreen.IsEnabled = True
         btnMoveUp.IsEnabled = True
         btnMoveDown.IsEnabled = True
-        Button3.IsEnabled = True
+        btnBatchSave.IsEnabled = True
         Me.Cursor = System.Windows.Input.Cursors.Arrow
-        MenuItem5.IsEnabled = True
-        MenuItem1.IsEnabled = True
+        mnuWatermark.IsEnabled = True
+        mnuFile.IsEnabled = True
         lvWatermarks.IsEnabled = True
         lstImages.ContextMenu.IsEnabled = True
         lvWatermarks.ContextMenu.IsEnabled = True
@@ -200,7 +200,7 @@ Partial Public Class MainWindow
         RemoveSelectedWatermark()
     End Sub
 
-    Private Sub MenuItem13_Click(sender As System.Object, e As System.Windows.RoutedEventArgs) Handles MenuItem13.Click
+    Private Sub mniHelpTopics_Click(sender As System.Object, e As System.Windows.RoutedEventArgs) Handles mniHelpTopics.Click
         ' The help file is looked up per language under Languages\<Lang> in the application
         ' folder.
         Process.Start(AppDomain.CurrentDomain.BaseDirectory & "Languages\" & uMark3.General.Lang & "\uMark3.chm")
@@ -248,23 +248,23 @@ Partial Public Class MainWindow
         Return (CInt(Strs(0)) * 100) + CInt(Strs(1))
     End Function
 
-    Private Sub MenuItemFB_Click(sender As System.Object, e As System.Windows.RoutedEventArgs) Handles MenuItemFB.Click
+    Private Sub mniSocialPage_Click(sender As System.Object, e As System.Windows.RoutedEventArgs) Handles mniSocialPage.Click
         Process.Start("https://social.example/watermarkapp")
     End Sub
 
-    Private Sub Image4_MouseDown(sender As System.Object, e As System.Windows.Input.MouseButtonEventArgs) Handles Image4.MouseDown
+    Private Sub imgSocialPage_MouseDown(sender As System.Object, e As System.Windows.Input.MouseButtonEventArgs) Handles imgSocialPage.MouseDown
         Process.Start("https://social.example/watermarkapp")
     End Sub
 
-    Private Sub Image5_MouseDown(sender As System.Object, e As System.Windows.Input.MouseButtonEventArgs) Handles Image5.MouseDown
+    Private Sub imgBlog_MouseDown(sender As System.Object, e As System.Windows.Input.MouseButtonEventArgs) Handles imgBlog.MouseDown
         Process.Start("http://www.vendor.example/Products/uMark/Blog/")
     End Sub
 
-    Private Sub Image6_MouseDown(sender As System.Object, e As System.Windows.Input.MouseButtonEventArgs) Handles Image6.MouseDown
+    Private Sub imgMicroblog_MouseDown(sender As System.Object, e As System.Windows.Input.MouseButtonEventArgs) Handles imgMicroblog.MouseDown
         Process.Start("https://microblog.example/watermarkapp")
     End Sub
 
-    Private Sub Image7_MouseDown(sender As System.Object, e As System.Windows.Input.MouseButtonEventArgs) Handles Image7.MouseDown
+    Private Sub imgCommunity_MouseDown(sender As System.Object, e As System.Windows.Input.MouseButtonEventArgs) Handles imgCommunity.MouseDown
         Process.Start("https://community.example/watermarkapp/posts")
     End Sub
 
@@ -272,7 +272,7 @@ Partial Public Class MainWindow
         Process.Start("http://www.vendor.example/Products/uMark/")
     End Sub
 
-    Private Sub MenuItemWT_Click(sender As System.Object, e As System.Windows.RoutedEventArgs) Handles MenuItemWT.Click
+    Private Sub mniWatermarkingTips_Click(sender As System.Object, e As System.Windows.RoutedEventArgs) Handles mniWatermarkingTips.Click
         Process.Start("http://www.vendor.example/Products/uMark/Blog/")
     End Sub
 

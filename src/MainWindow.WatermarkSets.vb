@@ -9,7 +9,7 @@ Imports System.Xml
 Partial Public Class MainWindow
     Inherits System.Windows.Window
 
-    Private Sub MenuItem7_Click(sender As System.Object, e As System.Windows.RoutedEventArgs) Handles MenuItem7.Click, btnSaveWatermark.Click
+    Private Sub mniSaveWatermarks_Click(sender As System.Object, e As System.Windows.RoutedEventArgs) Handles mniSaveWatermarks.Click, btnSaveWatermark.Click
         If lvWatermarks.Items.Count > 0 Then
             ' Saving and loading watermark sets are not available in Free mode.
             If Mode <> "Free" Then
@@ -112,7 +112,7 @@ Partial Public Class MainWindow
             End If
         End If
     End Sub
-    Private Sub MenuItem8_Click(sender As System.Object, e As System.Windows.RoutedEventArgs) Handles MenuItem8.Click
+    Private Sub mniMoveDown_Click(sender As System.Object, e As System.Windows.RoutedEventArgs) Handles mniMoveDown.Click
         MoveDown()
     End Sub
     Private Sub btnMoveUp_Click(sender As System.Object, e As System.Windows.RoutedEventArgs) Handles btnMoveUp.Click
@@ -249,16 +249,16 @@ Partial Public Class MainWindow
             btnDeleteWatermark.IsEnabled = False
             btnMoveUp.IsEnabled = False
             btnMoveDown.IsEnabled = False
-            Button3.IsEnabled = False
-            MenuItem5.IsEnabled = False
+            btnBatchSave.IsEnabled = False
+            mnuWatermark.IsEnabled = False
             lvWatermarks.ContextMenu.IsEnabled = False
         Else
             btnAddWatermark.IsEnabled = True
             btnDeleteWatermark.IsEnabled = True
             btnMoveUp.IsEnabled = True
             btnMoveDown.IsEnabled = True
-            Button3.IsEnabled = True
-            MenuItem5.IsEnabled = True
+            btnBatchSave.IsEnabled = True
+            mnuWatermark.IsEnabled = True
             lvWatermarks.ContextMenu.IsEnabled = True
         End If
     End Sub

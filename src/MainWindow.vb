@@ -151,7 +151,7 @@ Partial Public Class MainWindow
 
     End Sub
 
-    Private Sub MenuItem2_Click(sender As Object, e As System.Windows.RoutedEventArgs) Handles MenuItem2.Click
+    Private Sub mniExit_Click(sender As Object, e As System.Windows.RoutedEventArgs) Handles mniExit.Click
         Application.Current.Shutdown()
     End Sub
 

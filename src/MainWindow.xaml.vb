@@ -130,33 +130,33 @@ Partial Public Class MainWindow
     Private Sub SetLanguage()
         If General.Lang <> "en" Then
 
-            Me.MenuItem1.Header = General.Phrases("20")
-            Me.MenuItem5.Header = General.Phrases("46")
+            Me.mnuFile.Header = General.Phrases("20")
+            Me.mnuWatermark.Header = General.Phrases("46")
             Me.mniOptions.Header = General.Phrases("49")
             Me.mniHelp.Header = General.Phrases("23")
-            Me.MenuItem3.Header = General.Phrases("7")
-            Me.MenuItem9.Header = General.Phrases("5")
+            Me.mniOpenImages.Header = General.Phrases("7")
+            Me.mniAddFolder.Header = General.Phrases("5")
             Me.mnuStartWatermarking.Header = General.Phrases("40")
-            Me.MenuItem2.Header = General.Phrases("19")
+            Me.mniExit.Header = General.Phrases("19")
             Me.mniAddTextWaterMark2.Header = General.Phrases("9")
             Me.mniAddImageWaterMark2.Header = General.Phrases("6")
             Me.mniLoadWatermarks.Header = General.Phrases("8")
-            Me.MenuItem6.Header = General.Phrases("35")
-            Me.MenuItem4.Header = General.Phrases("27")
-            Me.MenuItem8.Header = General.Phrases("26")
-            Me.MenuItem7.Header = General.Phrases("36")
+            Me.mniDeleteWatermark.Header = General.Phrases("35")
+            Me.mniMoveUp.Header = General.Phrases("27")
+            Me.mniMoveDown.Header = General.Phrases("26")
+            Me.mniSaveWatermarks.Header = General.Phrases("36")
             Me.mnuImportSettings.Header = General.Phrases("25")
             Me.mniExplorerContext.Header = General.Phrases("39")
             Me.mniLanguage.Header = General.Phrases("50")
-            Me.MenuItem13.Header = General.Phrases("24")
-            Me.MenuItem12.Header = General.Phrases("43")
-            Me.MenuItem11.Header = General.Phrases("13")
+            Me.mniHelpTopics.Header = General.Phrases("24")
+            Me.mniVideoTutorials.Header = General.Phrases("43")
+            Me.mniContactUs.Header = General.Phrases("13")
             Me.mnuTips.Header = General.Phrases("38")
             Me.mniRegister.Header = General.Phrases("31")
             Me.mnuCheckLatestVersion.Header = General.Phrases("12")
-            Me.MenuItem10.Header = General.Phrases("3")
-            Me.MenuItemFB.Header = General.Phrases("42")
-            Me.MenuItemWT.Header = General.Phrases("44")
+            Me.mniAbout.Header = General.Phrases("3")
+            Me.mniSocialPage.Header = General.Phrases("42")
+            Me.mniWatermarkingTips.Header = General.Phrases("44")
             Me.mniAutoRotateImages.Header = General.Phrases("227")
 
             Me.lblActualSize.Content = General.Phrases("4")
@@ -164,8 +164,8 @@ Partial Public Class MainWindow
             Me.lblZoomIn.Content = General.Phrases("47")
             Me.lblZoomOut.Content = General.Phrases("48")
             Me.lblFullScreen.Content = General.Phrases("22")
-            Me.Image4.ToolTip = General.Phrases("42")
-            Me.Image5.ToolTip = General.Phrases("45")
+            Me.imgSocialPage.ToolTip = General.Phrases("42")
+            Me.imgBlog.ToolTip = General.Phrases("45")
 
 
             ' Indexes 3, 6 and 9 are skipped here and in ImageContextMenu, so each index must
@@ -214,7 +214,7 @@ Partial Public Class MainWindow
     ''' This adds images from a multi-select file dialog. The dialog starts in the last folder used,
     ''' if one is stored in the registry.
     ''' </summary>
-    Private Sub Button1_Click(sender As System.Object, e As System.Windows.RoutedEventArgs) Handles Button1.Click
+    Private Sub btnOpen_Click(sender As System.Object, e As System.Windows.RoutedEventArgs) Handles btnOpen.Click
         Main.ImageAmountMsg = False
         Dim openFileDialog As New Microsoft.Win32.OpenFileDialog
         ' The first filter entry combines every supported extension, so it is the default and

@@ -6,7 +6,7 @@ Imports System.Windows.Input
 
 Public Class SetLanguage
 
-    Private Sub Hyperlink1_Click(ByVal sender As System.Object, ByVal e As System.Windows.RoutedEventArgs) Handles Hyperlink1.Click
+    Private Sub hlMoreLanguages_Click(ByVal sender As System.Object, ByVal e As System.Windows.RoutedEventArgs) Handles hlMoreLanguages.Click
         gbLanguages.Visibility = Windows.Visibility.Visible
 
         Dim lbi As New ListBoxItem
@@ -57,7 +57,7 @@ Public Class SetLanguage
 
     End Sub
 
-    Private Sub Button1_Click(ByVal sender As System.Object, ByVal e As System.Windows.RoutedEventArgs) Handles Button1.Click
+    Private Sub btnOK_Click(ByVal sender As System.Object, ByVal e As System.Windows.RoutedEventArgs) Handles btnOK.Click
         If cmbLanguage.SelectedItem IsNot Nothing AndAlso CType(cmbLanguage.SelectedItem, ComboBoxItem).Tag <> General.Lang Then
             General.Lang = CType(cmbLanguage.SelectedItem, ComboBoxItem).Tag
             SetRegValue(Microsoft.Win32.Registry.CurrentUser, "Software\Landaren\uMark Pro3", "Lang", General.Lang)
@@ -72,10 +72,10 @@ Public Class SetLanguage
             Me.Title = General.Phrases("50")
 
             Me.lblSelect.Content = General.Phrases("50")
-            Me.Button1.Content = General.Phrases("99")
+            Me.btnOK.Content = General.Phrases("99")
 
-            Me.Hyperlink1.Inlines.Clear()
-            Me.Hyperlink1.Inlines.Add(General.Phrases("178"))
+            Me.hlMoreLanguages.Inlines.Clear()
+            Me.hlMoreLanguages.Inlines.Add(General.Phrases("178"))
 
             Me.gbLanguages.Header = General.Phrases("179")
 

@@ -6,7 +6,7 @@ Public Class SpecialCharWindow
     Public SelectedCharacter As Char
     Private PrevLabel As Label
 
-    Private Sub Button1_Click(ByVal sender As System.Object, ByVal e As System.Windows.RoutedEventArgs) Handles Button1.Click
+    Private Sub btnCancel_Click(ByVal sender As System.Object, ByVal e As System.Windows.RoutedEventArgs) Handles btnCancel.Click
         Me.DialogResult = False
         Me.Close()
     End Sub
@@ -15,8 +15,8 @@ Public Class SpecialCharWindow
         If General.Lang <> "en" Then
             Me.Title = General.Phrases("65")
 
-            Me.Button2.Content = General.Phrases("99")
-            Me.Button1.Content = General.Phrases("145")
+            Me.btnOK.Content = General.Phrases("99")
+            Me.btnCancel.Content = General.Phrases("145")
         End If
 
     End Sub
@@ -82,7 +82,7 @@ Public Class SpecialCharWindow
         Me.Close()
     End Sub
 
-    Private Sub Button2_Click(ByVal sender As System.Object, ByVal e As System.Windows.RoutedEventArgs) Handles Button2.Click
+    Private Sub btnOK_Click(ByVal sender As System.Object, ByVal e As System.Windows.RoutedEventArgs) Handles btnOK.Click
         Me.DialogResult = True
         Me.Close()
     End Sub
