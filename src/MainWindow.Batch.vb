@@ -208,7 +208,7 @@ Partial Public Class MainWindow
 
         File = CType(StackPanel.Children.Item(1), Label).Content
 
-        If Not String.IsNullOrEmpty(File.ToString) Then
+        If Not String.IsNullOrEmpty(File) Then
 
             ' Numbering in rename patterns starts at 1. Item 0 becomes "1", or "001" with [###].
             i += 1
@@ -345,7 +345,6 @@ Partial Public Class MainWindow
             End If
 
             If Not String.IsNullOrEmpty(OutputFormat.OutputPath) Then
-                Dim indexToInsert As Integer = lstImages.Items.IndexOf(File)
                 Dim CheckSource As Uri
 
                 CurrentDestinationFolder = OutputFormat.OutputPath
@@ -385,17 +384,13 @@ Partial Public Class MainWindow
     ''' images are processed one at a time in list order.
     ''' </summary>
     Private Sub ProcessWaterMarks()
-        Dim Skipped As Integer
-
         Try
             WaterMarkInProgress = True
             FailedImages = 0
             SuccessiveFailed = 0
 
             For CurrentImage As Integer = 0 To lstImages.Items.Count - 1
-                If lstImages.Dispatcher.Invoke(New SaveListBoxItem(AddressOf SaveListItem), CurrentImage) Then
-                    Skipped += 1
-                End If
+                lstImages.Dispatcher.Invoke(New SaveListBoxItem(AddressOf SaveListItem), CurrentImage)
 
                 ' Asks only when the count is exactly 3. Answering Yes lets it rise past 3, so the
                 ' question is not repeated until a success resets the count.
@@ -482,8 +477,8 @@ Partial Public Class MainWindow
     Private Function AdjustLength(ByVal Num As String, ByVal Len As Integer) As String
         'adjusts a string by padding 0's before it to reach a certain length
 
-        If Num.ToString.Length < Len Then
-            Do While Num.ToString.Length < Len
+        If Num.Length < Len Then
+            Do While Num.Length < Len
                 Num = "0" & Num
             Loop
         End If
@@ -608,7 +603,6 @@ Partial Public Class MainWindow
         If lvWatermarks.SelectedIndex <> -1 AndAlso lvWatermarks.SelectedIndex < lvWatermarks.Items.Count - 1 Then
             Dim tempIdx As Integer = lvWatermarks.SelectedIndex
             MoveWaterMarks(lvWatermarks.SelectedIndex + 1, lvWatermarks.SelectedIndex)
-            lvWatermarks.SelectedIndex = lvWatermarks.SelectedIndex + 1
             lvWatermarks.SelectedIndex = tempIdx + 1
         End If
     End Sub

@@ -304,7 +304,7 @@ Partial Public Class MainWindow
 
         Dim retSize As New Size
 
-        Dim REAL_WMARK_ROTATION As Double
+        Dim FoldedRotation As Double
 
         Dim VerticalSpacing As Double
         Dim HorizontalSpacing As Double
@@ -520,15 +520,15 @@ Partial Public Class MainWindow
             'We use the VisualBrush bc it scales automatically depending the images size.
 
             If w.Rotation > 90 Then
-                REAL_WMARK_ROTATION = w.Rotation Mod 90
+                FoldedRotation = w.Rotation Mod 90
             Else
-                REAL_WMARK_ROTATION = w.Rotation
+                FoldedRotation = w.Rotation
             End If
 
             ' Bounding box of the rotated watermark, rounded. Example: a 200x50 text at 30 degrees
             ' gives 0.866*200 + 0.5*50 = 198 wide and 0.866*50 + 0.5*200 = 143 high.
-            WMarkLabelWidth = Math.Round(Math.Cos(DegToRad(REAL_WMARK_ROTATION)) * retSize.Width + Math.Sin(DegToRad(REAL_WMARK_ROTATION)) * retSize.Height)
-            WMarkLabelHeight = Math.Round(Math.Cos(DegToRad(REAL_WMARK_ROTATION)) * retSize.Height + Math.Sin(DegToRad(REAL_WMARK_ROTATION)) * retSize.Width)
+            WMarkLabelWidth = Math.Round(Math.Cos(DegToRad(FoldedRotation)) * retSize.Width + Math.Sin(DegToRad(FoldedRotation)) * retSize.Height)
+            WMarkLabelHeight = Math.Round(Math.Cos(DegToRad(FoldedRotation)) * retSize.Height + Math.Sin(DegToRad(FoldedRotation)) * retSize.Width)
 
             ' Folding the angle with Mod 90 computes the box for the leftover angle only.
             ' Rotations of 90 plus that angle, or 270 plus it, turn the box on its side, so width
@@ -601,7 +601,6 @@ Partial Public Class MainWindow
         Text = Text.Replace("<<IMGNAME>>", Path.GetFileNameWithoutExtension(ImgPath))
         Text = Text.Replace("<<IMGNAMEEXT>>", Path.GetFileName(ImgPath))
         Text = Text.Replace("<<FOLDER>>", Path.GetDirectoryName(ImgPath))
-        Text = Text.Replace("<<IMGNAME>>", Path.GetFileNameWithoutExtension(ImgPath))
         Text = Text.Replace("<<FULLPATH>>", ImgPath)
 
         'Replace file dates

@@ -10,7 +10,6 @@ Partial Public Class MainWindow
     Private DragLabel As Label
     Private OriginalLabelMousePos As Windows.Point
     Public LoadedSettings As New List(Of String)
-    Dim MoveFlag As Boolean
     Private OutputFormat As New OutputOptions
     Dim FailedImages As Integer
     Dim SuccessiveFailed As Integer

@@ -53,8 +53,7 @@ Public Class SpecialCharWindow
 
     Private Sub Label_MouseDown(ByVal sender As Object, ByVal e As System.Windows.Input.MouseButtonEventArgs)
         Dim objLabel As Label = CType(sender, Label)
-        Dim selChar As Char = CType(objLabel.Content, Char)
-        SelectedCharacter = selChar
+        SelectedCharacter = CType(objLabel.Content, Char)
         lblSelectedChar.Content = SelectedCharacter
         If (Not PrevLabel Is Nothing) Then
             PrevLabel.Background = Brushes.White
