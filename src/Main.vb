@@ -17,7 +17,7 @@ Public Module Main
     Public SettingsDir As String = Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) & "\uMark\Settings\"
 
     Public htTips As New Hashtable
-    Public Nums As New List(Of Integer)
+    Public TipOrder As New List(Of Integer)
     Public CurrentTip As Integer = -1
 
     Private Const ExplorerKey As String = "Software\Classes\SystemFileAssociations\image\shell\uMark3"
@@ -190,7 +190,7 @@ Public Module Main
             htTips(node.GetAttribute("id")) = node.InnerText
         Next
         Dim Rnd As New Random
-        Nums = htTips.Keys.Cast(Of String).Select(Function(id) CInt(id)).OrderBy(Function(id) Rnd.Next).ToList
+        TipOrder = htTips.Keys.Cast(Of String).Select(Function(id) CInt(id)).OrderBy(Function(id) Rnd.Next).ToList
         CurrentTip = -1
     End Sub
 

@@ -162,7 +162,7 @@ Partial Public Class MainWindow
         mnuAddWatermark.IsOpen = True
     End Sub
 
-    Private Sub mniAddTextWatermark_Click(sender As Object, e As System.Windows.RoutedEventArgs) Handles mniAddTextWaterMark2.Click, mniAddTextWatermark.Click
+    Private Sub mniAddTextWatermark_Click(sender As Object, e As System.Windows.RoutedEventArgs) Handles mniAddTextWatermark2.Click, mniAddTextWatermark.Click
         If CheckToAddWatermark() Then
             Dim wmrc As New Watermark(WatermarkType.Text)
             WatermarkSettingsWindow.Instance.WMark = wmrc
@@ -180,7 +180,7 @@ Partial Public Class MainWindow
         End If
     End Sub
 
-    Private Sub mniAddImageWatermark_Click(sender As Object, e As System.Windows.RoutedEventArgs) Handles mniAddImageWaterMark2.Click, mniAddImageWatermark.Click
+    Private Sub mniAddImageWatermark_Click(sender As Object, e As System.Windows.RoutedEventArgs) Handles mniAddImageWatermark2.Click, mniAddImageWatermark.Click
         If CheckToAddWatermark() Then
             Dim wmrc As New Watermark(WatermarkType.Image)
             WatermarkSettingsWindow.Instance.WMark = wmrc

@@ -42,9 +42,9 @@ Public Class Tips
         ' never indexes past the end.
         If CurrentTip = htTips.Count Then CurrentTip = 0
 
-        ' Nums maps the display position to a tip key, and htTips is keyed by that number as a
+        ' TipOrder maps the display position to a tip key, and htTips is keyed by that number as a
         ' string.
-        txtTip.Text = htTips(Nums(CurrentTip).ToString)
+        txtTip.Text = htTips(TipOrder(CurrentTip).ToString)
 
     End Sub
 

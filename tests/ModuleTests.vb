@@ -81,7 +81,7 @@ Public Class ModuleTests
         Main.ReadTips()
         Assert.NotEmpty(Main.htTips)
         Dim Keys = Main.htTips.Keys.Cast(Of String).Select(Function(k) CInt(k)).OrderBy(Function(k) k)
-        Assert.Equal(Keys, Main.Nums.OrderBy(Function(n) n))
+        Assert.Equal(Keys, Main.TipOrder.OrderBy(Function(n) n))
         Assert.Equal(-1, Main.CurrentTip)
     End Sub
 
