@@ -66,7 +66,6 @@ Partial Public Class MainWindow
                         DestinationMetadata.SetQuery("/app1/ifd/exif:{uint=274}", "1")
                     End If
 
-                    Dim orig As New BitmapImage(New Uri("file://" & OriginalFile.Replace("%", "%25").Replace("#", "%23")))
                     Dim MyJpegEncoder As New JpegBitmapEncoder()
                     MyJpegEncoder.QualityLevel = Quality
                     theImageEncoder = MyJpegEncoder
@@ -126,8 +125,6 @@ Partial Public Class MainWindow
     End Function
 
     Private Function getFullScreenImage(ByVal controlToConvert As Viewbox) As BitmapEncoder
-
-        Dim OldTransform As Transform = controlToConvert.LayoutTransform
 
         Dim viewSize As New Size(controlToConvert.ActualWidth, controlToConvert.ActualHeight)
 
